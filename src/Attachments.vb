@@ -196,6 +196,10 @@ Partial Public Class Attachments
         End If
     End Sub
 
+    Private Sub _RemoveAt(ByVal index As Integer)
+        MyBase.BaseRemoveAt(index)
+    End Sub
+
     Private Sub System_Collections_IList_RemoveAt(ByVal index As Integer) Implements System.Collections.IList.RemoveAt
         MyBase.BaseRemove(CStr(index))
     End Sub

@@ -522,7 +522,7 @@ ExportATT_Error:
 
       Try
          Dim lngELFNumber As Long
-         lngELFNumber = _Pages(CInt(lngPageIndex)).Fields(myEFAST_DS).Item(strFieldID).FieldELFNumber
+         lngELFNumber = _Pages(CInt(lngPageIndex)).Fields(myEFAST_DS).ItemByKey(strFieldID).FieldELFNumber
 
          Return lngELFNumber
 

@@ -21,12 +21,6 @@ Partial Public NotInheritable Class EFASTPrint2006
 
 #Region "Public API"
 
-    Public WriteOnly Property ThePrintJobType() As ePrintJobType
-        Set(ByVal Value As ePrintJobType)
-            myPrintJobType = Value
-        End Set
-    End Property
-
     Public ReadOnly Property ThePrinter() As String
         Get
             Return Me.myPrinter
@@ -592,12 +586,12 @@ Partial Public NotInheritable Class EFASTPrint2006
 
         'Returns the directory where this assembly is located.
         Dim location As String = Assembly.GetExecutingAssembly().Location
-        ' Holds the 1-based position of the last backslash. It stays 0 if the path has none.
+        ' Holds the 1-based position of the last separator. It stays 0 if the path has none.
         Dim pos As Integer = 0
 
-        ' The scan runs from the end, so the first match is the last backslash.
+        ' The scan runs from the end, so the first match is the last separator.
         For i As Integer = Len(location) To 1 Step -1
-            If Mid(location, i, 1) = "\" Then
+            If Mid(location, i, 1) = "\" Or Mid(location, i, 1) = "/" Then
                 pos = i
                 Exit For
             End If

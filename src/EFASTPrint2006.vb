@@ -841,11 +841,13 @@ Partial Public NotInheritable Class EFASTPrint2006
 
     End Property
 
-    Public ReadOnly Property ThePrintJobType() As EFASTPrint2006.ePrintJobType
+    Public Property ThePrintJobType() As EFASTPrint2006.ePrintJobType
         Get
             ThePrintJobType = myPrintJobType
         End Get
-
+        Set(ByVal Value As EFASTPrint2006.ePrintJobType)
+            myPrintJobType = Value
+        End Set
     End Property
 
 #End Region

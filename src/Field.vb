@@ -238,7 +238,7 @@ Public Class Field
                                 Select Case action.TheActionLevel
                                     Case ValidationAction.ActionLevel.AnError
                                         Dim aPrintJob As EFASTPrint2006 = CType(CType(_Parent, Page).Parent, EFASTPrint2006)
-                                        aPrintJob.RaiseProcessStatusEvent(CStr(aPrintJob.ThePrintJobNumber), aPrintJob.ThePrintJobName, adhocMsg, Now.ToString(), EFASTPrint2006.ePrintJobOutcome.InvalidPYB_PYEYear)
+                                        aPrintJob.RaiseProcessStatusEvent(CStr(aPrintJob.ThePrintJobNumber), aPrintJob.ThePrintJobName, adhocMsg, Now.ToString(), ejPrintOutcome)
                                         If TraceWrapper.DoTrace(Diagnostics.TraceLevel.Error) Then
                                             Dim stackTrace As New Diagnostics.StackTrace(True)
                                             Dim stackFrame As Diagnostics.StackFrame = stackTrace.GetFrame(0)

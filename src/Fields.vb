@@ -4,9 +4,7 @@ Imports System.Collections.Specialized
 Imports System.Windows.Forms
 Imports System.Drawing.Printing
 Imports System.Runtime.InteropServices
-<ClassInterface(ClassInterfaceType.None), _
-Guid("FBB6BE5A-2006-4bb0-9E3C-C116EC35011D"), _
-ComClass(Fields.ClassId, Fields.InterfaceId, Fields.EventsId)> _
+<ComClass(Fields.ClassId, Fields.InterfaceId, Fields.EventsId)> _
 Partial Public Class Fields : Inherits Collections.Specialized.NameObjectCollectionBase
     Implements System.Collections.IList, IDisposable
 
@@ -231,6 +229,10 @@ Partial Public Class Fields : Inherits Collections.Specialized.NameObjectCollect
             intIndex = Me.IndexOf(value)
             If intIndex <> -1 Then _RemoveAt(intIndex)
         End If
+    End Sub
+
+    Private Sub _RemoveAt(ByVal index As Integer)
+        MyBase.BaseRemoveAt(index)
     End Sub
 
     Private Sub IList1_RemoveAt1(ByVal index As Integer) Implements Collections.IList.RemoveAt

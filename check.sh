@@ -1,0 +1,13 @@
+#!/usr/bin/env bash
+# Installs what EFAST needs from Debian, starts the PDF printer, builds and runs the tests.
+set -euo pipefail
+cd "$(dirname "$0")"
+export DEBIAN_FRONTEND=noninteractive
+apt-get update -qq
+apt-get install -y -qq mono-complete libgdiplus xvfb cups printer-driver-cups-pdf poppler-utils libtiff-dev xdotool gcc >/dev/null
+pgrep -x cupsd >/dev/null || cupsd
+lpstat -p PDF >/dev/null 2>&1 || lpadmin -p PDF -v cups-pdf:/ -E -P /usr/share/ppd/cups-pdf/CUPS-PDF_opt.ppd
+lpadmin -d PDF
+dotnet build tests/EFAST.Tests.vbproj -c Release -nologo -v q
+cd tests/bin/Release/net48
+MONO_IOMAP=all xvfb-run -a mono ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe EFAST.Tests.dll -noshadow
