@@ -62,7 +62,7 @@ Public Class ElfTests
         Dim dol As List(Of String) = Records(File.ReadAllText(f.Folder & "ACME.DOL"))
         Assert.Equal("TRANS,HDR,FIL,FIL,FIL,SCH,SCH,SUM,RECAP", Kinds(dol))
         Assert.Equal("0064****TRANSTEST 654321123456789 DOCX 2006", dol(0).TrimEnd(" "c, "#"c))
-        Assert.Equal("0064****RECAPTEST 6543211234567890000010000000000000000007  #", dol(8))
+        Assert.Equal("0064****RECAPTEST 654321123456789" & "000001" & "000000" & "0000" & "000000000007  #", dol(8))
     End Sub
 
     <Fact>
@@ -75,7 +75,7 @@ Public Class ElfTests
         Assert.Equal(0, second.Job.CreateELF(2, True))
         Dim dol As List(Of String) = Records(File.ReadAllText(first.Folder & "ACME.DOL"))
         Assert.Equal("TRANS,HDR,FIL,FIL,FIL,SCH,SCH,SUM,HDR,FIL,FIL,FIL,SCH,SCH,SUM,RECAP", Kinds(dol))
-        Assert.Equal("0064****RECAPTEST 6543211234567890000020000000000000000014  #", dol(15))
+        Assert.Equal("0064****RECAPTEST 654321123456789" & "000002" & "000000" & "0000" & "000000000014  #", dol(15))
     End Sub
 
     <Theory>
