@@ -9,5 +9,7 @@ pgrep -x cupsd >/dev/null || cupsd
 lpstat -p PDF >/dev/null 2>&1 || lpadmin -p PDF -v cups-pdf:/ -E -P /usr/share/ppd/cups-pdf/CUPS-PDF_opt.ppd
 lpadmin -d PDF
 dotnet build tests/EFAST.Tests.vbproj -c Release -nologo -v q
+bash mono-config.sh tests/bin/Release/net48
 cd tests/bin/Release/net48
-MONO_IOMAP=all xvfb-run -a mono ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe EFAST.Tests.dll -noshadow
+rm -rf eventlog Trace*.txt
+MONO_CONFIG=$PWD/mono.config MONO_IOMAP=all MONO_EVENTLOG_TYPE=local:$PWD/eventlog xvfb-run -a mono ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe EFAST.Tests.dll -noshadow

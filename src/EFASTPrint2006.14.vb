@@ -68,11 +68,11 @@ Partial Public NotInheritable Class EFASTPrint2006
     Public Class Win32API
         ''' <summary>
         ''' Copies cbCopy bytes from hpvSource to the address in hpvDest. The destination is passed
-        ''' as a 32-bit integer. cbCopy must not exceed the length of the array or the space at the
+        ''' as a 64-bit integer. cbCopy must not exceed the length of the array or the space at the
         ''' destination.
         ''' </summary>
         Declare Auto Sub CopyArrayTo Lib "KERNEL32.DLL" _
-            Alias "RtlMoveMemory" (<MarshalAs(UnmanagedType.I4)> ByVal hpvDest As Int32, _
+            Alias "RtlMoveMemory" (<MarshalAs(UnmanagedType.I8)> ByVal hpvDest As Int64, _
                 ByVal hpvSource As Byte(), ByVal cbCopy As Int32)
 
     End Class

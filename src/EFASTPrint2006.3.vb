@@ -422,15 +422,15 @@ Partial Public NotInheritable Class EFASTPrint2006
 
         ' Start point of dest byte array
         Dim p8StartUP As IntPtr = bm8Data.Scan0
-        Dim p8StartP As Integer
+        Dim p8StartP As Long
         ' With a negative stride, Scan0 is the top row at the highest address. The start is moved
         ' down h - 1 rows to the lowest address, so the block copy below begins at the start of
         ' the buffer.
         If bm8Data.Stride > 0 Then
-            p8StartP = p8StartUP.ToInt32
+            p8StartP = p8StartUP.ToInt64
         Else
             ' Start point at the other end
-            p8StartP = p8StartUP.ToInt32 + bm8Data.Stride * (h - 1)
+            p8StartP = p8StartUP.ToInt64 + bm8Data.Stride * (h - 1)
         End If
 
         ' Create 8 bit array to contain dithered image

@@ -534,11 +534,11 @@ Partial Public NotInheritable Class EFASTPrint2006
 
             If myPrintJobName Is Nothing OrElse myPrintJobName.Length = 0 Then
                 ' Without a job name the file falls back to Default.TIF in the image location.
-                myImageFileName = m_strImageLocation & "\" & "Default.TIF"
+                myImageFileName = IO.Path.Combine(m_strImageLocation, "Default.TIF")
                 Exit Sub
             End If
 
-            myImageFileName = m_strImageLocation & "\" & myPrintJobName & ".TIF"
+            myImageFileName = IO.Path.Combine(m_strImageLocation, myPrintJobName & ".TIF")
         End If
     End Sub
     Private Function GetTmpFileName() As String

@@ -185,7 +185,7 @@ Partial Public NotInheritable Class EFASTPrint2006
             'Can't send a reporting object to a physical object.
             If MyGraphics IsNot Nothing Then
                 theHDC = MyGraphics.GetHdc
-                _Barcode.OutputHDC = theHDC.ToInt32
+                _Barcode.OutputHDC = theHDC.ToInt64
                 MyGraphics.ReleaseHdc((theHDC))
             End If
 

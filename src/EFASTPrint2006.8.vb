@@ -143,7 +143,7 @@ Partial Public NotInheritable Class EFASTPrint2006
                 _Barcode.OutputOption = 1
                 ' The barcode passes through a WMF file in the startup folder that is rewritten
                 ' for every page, so that folder has to be writable.
-                _Barcode.OutputFilename = Application.StartupPath & "\BC417.WMF" & Chr(0)
+                _Barcode.OutputFilename = IO.Path.Combine(Application.StartupPath, "BC417.WMF") & Chr(0)
                 _Barcode.Preferences = &H10000
 
                 RetCode = _Barcode.Print_2DBarcode()
@@ -151,7 +151,7 @@ Partial Public NotInheritable Class EFASTPrint2006
                 ' GetTalBarErrString, and the page is still saved without the 2D barcode.
                 If RetCode = 0 Then
                     Try
-                        TalbarImage = System.Drawing.Image.FromFile(Application.StartupPath & "\BC417.WMF")
+                        TalbarImage = System.Drawing.Image.FromFile(IO.Path.Combine(Application.StartupPath, "BC417.WMF"))
 
                         MyNewSmgraphics.DrawImage(TalbarImage, 225, 2505)
 
@@ -184,14 +184,14 @@ Partial Public NotInheritable Class EFASTPrint2006
                 _Barcode.HorizontalDPI = 300
                 _Barcode.VerticalDPI = 300
                 _Barcode.Preferences = &H18002
-                _Barcode.OutputFilename = Application.StartupPath & "\BC39.WMF" & Chr(0)
+                _Barcode.OutputFilename = IO.Path.Combine(Application.StartupPath, "BC39.WMF") & Chr(0)
                 ' Print_Barcode_Ex returns text. "0" means success, and a single character is a
                 ' numeric TalBar code. Anything longer is reported as the message itself.
                 ErrorString = _Barcode.Print_Barcode_Ex
                 If ErrorString = "0" Then
 
                     Try
-                        TWImage = Image.FromFile(Application.StartupPath & "\BC39.WMF")
+                        TWImage = Image.FromFile(IO.Path.Combine(Application.StartupPath, "BC39.WMF"))
                         MyNewSmgraphics.DrawImage(TWImage, 795, 2955)
                         If TraceWrapper.DoTrace(TraceLevel.Verbose) Then
                             Dim CallStack As New StackTrace(True)

@@ -369,7 +369,7 @@ Partial Public NotInheritable Class EFASTPrint2006
                 MyGraphics.ReleaseHdc(mygraph)
                 theBarcodeString = Left(BuildBarcodeString(PRINT_PAGEINDEX), 1325) & Chr(0)
                 _Barcode.MessageBuffer2D = theBarcodeString
-                _Barcode.OutputHDC = mygraph.ToInt32
+                _Barcode.OutputHDC = mygraph.ToInt64
                 _Barcode.Preferences = 65536
                 _Barcode.XPosInInches = 0.5
                 _Barcode.YPosInInches = 8.2
@@ -422,7 +422,7 @@ Partial Public NotInheritable Class EFASTPrint2006
 
         Try
             myimageHandle = aBitmapIn.GetHbitmap()
-            myRLECompress.RLECompressAndPrint(myimageHandle.ToInt32, 0, mciFormCount)
+            myRLECompress.RLECompressAndPrint(myimageHandle.ToInt64, 0, mciFormCount)
             DeleteObject(myimageHandle)
             myRLECompress.EndPage()
             If TraceWrapper.DoTrace(TraceLevel.Verbose) Then
@@ -461,7 +461,7 @@ Partial Public NotInheritable Class EFASTPrint2006
                 ' Print-to-file writes c:\testcompress0.bmp, then 1, 2 and so on. The counter is
                 ' Static, so it keeps counting across pages and jobs of this instance and never
                 ' resets.
-                myRLECompress.RLECompressOnly(myimageHandle.ToInt32, "c:\testcompress" & s_intNum.ToString & ".bmp")
+                myRLECompress.RLECompressOnly(myimageHandle.ToInt64, "c:\testcompress" & s_intNum.ToString & ".bmp")
                 DeleteObject(myimageHandle)
                 s_intNum += 1
             Else
@@ -469,9 +469,9 @@ Partial Public NotInheritable Class EFASTPrint2006
                 ' PrintPageWithCompression. It alone is passed 1 as the second argument, and every
                 ' other page gets 0. The tray comes from the page's PrinterTray name.
                 If _Pages.Item(PRINT_PAGEINDEX).FormID = 32 And _Pages.Item(PRINT_PAGEINDEX).PageNumber = 2 Then
-                    myRLECompress.RLECompressAndPrint(myimageHandle.ToInt32, 1, CInt(GetTrayType(_Pages.Item(PRINT_PAGEINDEX).PrinterTray)))
+                    myRLECompress.RLECompressAndPrint(myimageHandle.ToInt64, 1, CInt(GetTrayType(_Pages.Item(PRINT_PAGEINDEX).PrinterTray)))
                 Else
-                    myRLECompress.RLECompressAndPrint(myimageHandle.ToInt32, 0, CInt(GetTrayType(_Pages.Item(PRINT_PAGEINDEX).PrinterTray)))
+                    myRLECompress.RLECompressAndPrint(myimageHandle.ToInt64, 0, CInt(GetTrayType(_Pages.Item(PRINT_PAGEINDEX).PrinterTray)))
                 End If
                 DeleteObject(myimageHandle)
             End If

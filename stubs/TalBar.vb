@@ -88,8 +88,10 @@ Namespace TalBar
                     Return 0
                 End If
                 If OutputHDC = 0 Then Return InvalidDeviceContext
-                ' Disposing this Graphics would end the page's surface, so it is left open.
+                ' Disposing this Graphics, even by its finalizer, would end the page's surface, so
+                ' it is left open.
                 Dim g As Graphics = Graphics.FromHdc(New IntPtr(OutputHDC))
+                GC.SuppressFinalize(g)
                 g.PageUnit = GraphicsUnit.Document
                 g.DrawImage(image, CSng(XPosInInches * 300), CSng(YPosInInches * 300), image.Width, image.Height)
                 Return 0

@@ -1,5 +1,6 @@
 Imports System.IO
 Imports EFAST
+Imports Xunit
 
 ' Builds filings through the library as a caller does and records what it raises.
 Public Class Filing
@@ -51,3 +52,32 @@ Public Class Filing
         Return f
     End Function
 End Class
+
+Public Module Waiting
+    ' Waits until the condition holds, at most the given seconds.
+    Public Function WaitFor(ByVal condition As Func(Of Boolean), Optional ByVal seconds As Integer = 60) As Boolean
+        Dim until As Date = Now.AddSeconds(seconds)
+        While Not condition()
+            If Now > until Then Return False
+            Threading.Thread.Sleep(50)
+        End While
+        Return True
+    End Function
+
+    ' Runs the jobs through a spooler of its own and stops it once each job's last outcome came.
+    Public Sub Spool(ByVal compress As Boolean, ParamArray filings() As Filing)
+        Dim spooler As New PrintSpooler
+        spooler.StartTheThread()
+        Try
+            For Each f As Filing In filings
+                PrintSpooler.AddPrintJobToSpooler(f.Job, compress)
+            Next
+            For Each f As Filing In filings
+                Assert.True(WaitFor(Function() f.Job.TheIsPrintJobComplete), "job " & f.Job.ThePrintJobName & " did not end")
+            Next
+        Finally
+            spooler.TerminateThePrintSpooler = True
+            Assert.True(spooler.TheThread.Join(10000))
+        End Try
+    End Sub
+End Module
