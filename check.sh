@@ -8,6 +8,9 @@ apt-get install -y -qq mono-complete libgdiplus xvfb cups printer-driver-cups-pd
 pgrep -x cupsd >/dev/null || cupsd
 lpstat -p PDF >/dev/null 2>&1 || lpadmin -p PDF -v cups-pdf:/ -E -P /usr/share/ppd/cups-pdf/CUPS-PDF_opt.ppd
 lpadmin -d PDF
+export EFAST_PDF=/var/spool/cups-pdf/efast
+mkdir -p $EFAST_PDF
+sed -i "s|^Out .*|Out $EFAST_PDF|" /etc/cups/cups-pdf.conf
 dotnet build tests/EFAST.Tests.vbproj -c Release -nologo -v q
 bash mono-config.sh tests/bin/Release/net48
 cd tests/bin/Release/net48

@@ -1,6 +1,7 @@
 ' Stand-in for the TalBar barcode library (clsTalBarClass), which can't be had here. It draws the
 ' PDF417 (2D) and Code 39 (1D) barcodes through ZXing.Net, with only the members EFAST calls.
-' Lengths are in 1/10000 inch; the device is taken at 300 dpi, as EFAST lays out its pages.
+' Lengths are in 1/10000 inch, bars at least 3 dots wide; the device is taken at 300 dpi, as EFAST
+' lays out its pages.
 Imports System.Drawing
 Imports ZXing
 
@@ -35,7 +36,7 @@ Namespace TalBar
         Public XPosInInches, YPosInInches As Double
 
         Private Shared Function Pixels(ByVal length As Integer, ByVal dpi As Integer) As Integer
-            Return Math.Max(2, CInt(Math.Round(length * dpi / 10000.0)))
+            Return Math.Max(3, CInt(Math.Round(length * dpi / 10000.0)))
         End Function
 
         Public Function Print_2DBarcode() As Integer
