@@ -180,7 +180,12 @@ Partial Public NotInheritable Class EFASTPrint2006
         ' An empty or missing name selects the system default printer, and its name is written
         ' back to PrinterName for later traces and for myPrinter.
         If (Not (PrinterName Is Nothing)) AndAlso (StrComp(PrinterName, "") <> 0) Then
-            myPD.PrinterSettings.PrinterName = PrinterName
+            ' Mono throws while loading the settings of a printer it does not know, after taking
+            ' the name; IsValid below then reports it.
+            Try
+                myPD.PrinterSettings.PrinterName = PrinterName
+            Catch ex As NullReferenceException
+            End Try
             If myPD.PrinterSettings.IsValid = False Then
                 ' 7.2.0.0 - 7/4/08 - add timestamp to status events.
                 theTimeStamp = DateTime.Now

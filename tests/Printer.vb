@@ -28,8 +28,18 @@ Public Module Printer
         End Using
     End Function
 
-    Public Function Text(ByVal pdf As String) As String
-        Return Run("pdftotext", "-layout """ & pdf & """ -")
+    Public Function Text(ByVal pdf As String, Optional ByVal page As Integer = 0) As String
+        Return Run("pdftotext", If(page > 0, String.Format("-f {0} -l {0} ", page), "") & "-layout """ & pdf & """ -")
+    End Function
+
+    ' The words on a page with their boxes in points: left, top, right, bottom.
+    Public Function Words(ByVal pdf As String, ByVal page As Integer) As List(Of KeyValuePair(Of String, Double()))
+        Dim found As New List(Of KeyValuePair(Of String, Double()))
+        Dim html As String = Run("pdftotext", String.Format("-bbox -f {0} -l {0} ""{1}"" -", page, pdf))
+        For Each m As System.Text.RegularExpressions.Match In System.Text.RegularExpressions.Regex.Matches(html, "<word xMin=""([\d.]+)"" yMin=""([\d.]+)"" xMax=""([\d.]+)"" yMax=""([\d.]+)"">([^<]*)</word>")
+            found.Add(New KeyValuePair(Of String, Double())(m.Groups(5).Value, {CDbl(m.Groups(1).Value), CDbl(m.Groups(2).Value), CDbl(m.Groups(3).Value), CDbl(m.Groups(4).Value)}))
+        Next
+        Return found
     End Function
 
     Public Function PageCount(ByVal pdf As String) As Integer
