@@ -60,6 +60,7 @@ Partial Public NotInheritable Class EFASTPrint2006
                 Sw1.Flush()
                 Sw1.Close()
                 RaiseEvent EncryptionComplete(m_ELFCreateLocation + m_FilingName + strDOLExtension, m_FilingName)
+                EncryptDOL = True
               Else
                 RaiseMessage(CONST_ERROR_20009)
                 RaiseProcessStatusEvent(theJobNumber.ToString(), ThePrintJobName, CONST_ERROR_20009(1), Now.ToString, ePrintJobOutcome.UnableToEncryptFiling)
