@@ -6,8 +6,9 @@
  *  - GdipSaveImageToFile: the file name is kept for the SaveAdd calls. A TIFF is written through
  *    libtiff too, since libgdiplus can't save an 8-bit indexed bitmap as TIFF; other formats are
  *    handed on.
- *  - GdipDrawString: on a printer page libgdiplus places text as if the page unit were points,
- *    whatever unit is set; the layout box is turned into points for the call. */
+ *  - GdipDrawString: libgdiplus places text in device units (points on a printer page, pixels on
+ *    a bitmap) whatever page unit is set, and sizes a font in points on a bitmap as if it had
+ *    96 dpi; the layout box is turned into device units, and the font scaled, for the call. */
 #include <dlfcn.h>
 #include <stdio.h>
 #include <stdlib.h>
@@ -20,6 +21,7 @@ typedef struct { float X, Y, Width, Height; } RectF;
 typedef unsigned short WCHAR;
 enum { Ok = 0, GenericError = 1, InvalidParameter = 2, UnitPoint = 3 };
 #define GRAPHICS_TYPE_OFFSET 0x60 /* GpGraphics.type in libgdiplus 6.1 (x86_64) */
+#define GRAPHICS_BITMAP 2
 #define GRAPHICS_POSTSCRIPT 4
 
 static void *gdiplus;
@@ -164,26 +166,43 @@ GpStatus GdipDrawString(void *graphics, const WCHAR *text, int length, void *fon
 	GpStatus (*get_scale)(void *, float *) = real("GdipGetPageScale");
 	GpStatus (*set_scale)(void *, float) = real("GdipSetPageScale");
 	GpStatus (*get_dpi)(void *, float *) = real("GdipGetDpiX");
-	int unit;
-	float scale, dpi, points;
-	if (!graphics || !layout || *(int *)((char *)graphics + GRAPHICS_TYPE_OFFSET) != GRAPHICS_POSTSCRIPT ||
-	    get_unit(graphics, &unit) != Ok || unit == UnitPoint)
+	GpStatus (*font_unit)(void *, int *) = real("GdipGetFontUnit");
+	GpStatus (*font_size)(void *, float *) = real("GdipGetFontSize");
+	GpStatus (*font_style)(void *, int *) = real("GdipGetFontStyle");
+	GpStatus (*font_family)(void *, void **) = real("GdipGetFamily");
+	GpStatus (*create_font)(void *, float, int, int, void **) = real("GdipCreateFont");
+	GpStatus (*delete_font)(void *) = real("GdipDeleteFont");
+	int type = graphics ? *(int *)((char *)graphics + GRAPHICS_TYPE_OFFSET) : 0;
+	int unit, style, given_unit;
+	float scale, dpi, size, device;
+	void *family, *scaled = NULL;
+	if (!layout || (type != GRAPHICS_POSTSCRIPT && type != GRAPHICS_BITMAP) || get_unit(graphics, &unit) != Ok)
 		return draw(graphics, text, length, font, layout, format, brush);
 	get_scale(graphics, &scale);
 	get_dpi(graphics, &dpi);
+	/* The device unit: a point on a printer page, a pixel on a bitmap. */
+	if (type == GRAPHICS_POSTSCRIPT)
+		dpi = 72.0f;
 	switch (unit) {
-	case 2: points = 72.0f / dpi; break;    /* pixel */
-	case 4: points = 72.0f; break;          /* inch */
-	case 5: points = 72.0f / 300; break;    /* document */
-	case 6: points = 72.0f / 25.4f; break;  /* millimeter */
-	default: points = 0.72f; break;         /* world and display: 1/100 inch on a printer */
+	case 3: device = dpi / 72.0f; break;    /* point */
+	case 4: device = dpi; break;            /* inch */
+	case 5: device = dpi / 300.0f; break;   /* document */
+	case 6: device = dpi / 25.4f; break;    /* millimeter */
+	case 2: device = type == GRAPHICS_POSTSCRIPT ? dpi / 300.0f : 1.0f; break; /* pixel */
+	default: device = type == GRAPHICS_POSTSCRIPT ? 0.72f : 1.0f; break; /* world, display */
 	}
-	points *= scale;
-	RectF box = {layout->X * points, layout->Y * points, layout->Width * points, layout->Height * points};
-	set_unit(graphics, UnitPoint);
+	device *= scale;
+	RectF box = {layout->X * device, layout->Y * device, layout->Width * device, layout->Height * device};
+	/* On a bitmap a font in points is drawn as if the bitmap had 96 dpi. */
+	if (type == GRAPHICS_BITMAP && font_unit(font, &given_unit) == Ok && given_unit == UnitPoint &&
+	    font_size(font, &size) == Ok && font_style(font, &style) == Ok && font_family(font, &family) == Ok)
+		create_font(family, size * dpi / 72.0f, style, 2, &scaled);
+	set_unit(graphics, type == GRAPHICS_POSTSCRIPT ? UnitPoint : 2);
 	set_scale(graphics, 1);
-	GpStatus status = draw(graphics, text, length, font, &box, format, brush);
+	GpStatus status = draw(graphics, text, length, scaled ? scaled : font, &box, format, brush);
 	set_unit(graphics, unit);
 	set_scale(graphics, scale);
+	if (scaled)
+		delete_font(scaled);
 	return status;
 }
