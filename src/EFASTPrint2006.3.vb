@@ -623,6 +623,9 @@ Partial Public NotInheritable Class EFASTPrint2006
                             Return
                         End If
                         myPrintToFile = pd.PrintToFile
+                        ' The pages go to the output file when the user kept Print to file checked.
+                        myPD.PrinterSettings.PrintToFile = myPrintToFile
+                        myPD.PrinterSettings.PrintFileName = m_OutputFilename
                     End If
 
                     myPD.Print()

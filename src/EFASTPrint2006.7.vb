@@ -253,11 +253,11 @@ Partial Public NotInheritable Class EFASTPrint2006
             End If
         End If
 
-        If newBitmap IsNot Nothing Then
-            newBitmap.Dispose()
-        End If
         If myImgGraphicPrintFast IsNot Nothing Then
             myImgGraphicPrintFast.Dispose()
+        End If
+        If newBitmap IsNot Nothing Then
+            newBitmap.Dispose()
         End If
         If myImgFormPrint IsNot Nothing Then
             myImgFormPrint.Dispose()

@@ -98,6 +98,27 @@ Public Class PrintTests
         Assert.InRange(Words(pdf, 2).First(Function(w) w.Key = "FOOTER").Value(1), 536, 552)
     End Sub
 
+    <Theory>
+    <InlineData("Return")>
+    <InlineData("Escape")>
+    Public Sub PrintingToAFileAsksTheUser(ByVal key As String)
+        Dim f As Filing = PrintOnly()
+        f.Job.OutputFilename = f.Folder & "filing.ps"
+        Using user As Process = Process.Start("xdotool", "search --sync --name ^Print$ key --window %1 " & key)
+            Spool(False, f)
+            user.WaitForExit()
+        End Using
+        If key = "Return" Then
+            Assert.Equal({Outcome.InEFASTQueue, Outcome.PrintingStarted, Outcome.SpooledToPrinter}, f.Outcomes.ToArray)
+            Dim postScript As String = IO.File.ReadAllText(f.Folder & "filing.ps")
+            Assert.StartsWith("%!PS", postScript)
+            Assert.Contains("%%Pages: 5", postScript)
+        Else
+            Assert.Equal({Outcome.InEFASTQueue, Outcome.PrintingStarted, Outcome.PrintJobCancelledByUser}, f.Outcomes.ToArray)
+            Assert.False(IO.File.Exists(f.Folder & "filing.ps"))
+        End If
+    End Sub
+
     ' Runs in an application domain of its own, whose form image cache starts empty.
     Public Class FormImageProbe
         Inherits MarshalByRefObject
