@@ -186,7 +186,7 @@ Partial Public NotInheritable Class EFASTPrint2006
         newBmp.Dispose()
         newBit.Dispose()
         myImgGraphicPrintFast.Dispose()
-
+        Return True
     End Function
 #End Region
 
@@ -195,8 +195,9 @@ Partial Public NotInheritable Class EFASTPrint2006
     ''' <summary>
     ''' The order is fixed: the image is saved first if SaveImage is set, then printed if PrintPaper
     ''' is set, and both can run for one page. Printing takes one of three routes: compressed, to
-    ''' file, or drawn directly on MyGraphics. Always returns True; failures surface only through
-    ''' status events and traces.
+    ''' file, or drawn directly on MyGraphics. Returns False only when a compressed page could not
+    ''' be sent, so that the filing is printed again without compression; other failures surface
+    ''' only through status events and traces.
     ''' </summary>
     Private Function DrawPage(ByVal theJobNumber As Integer, ByVal CompressImage As Boolean, ByVal PageIndex As Integer, ByVal PrintPaper As Boolean, ByVal SaveImage As Boolean, ByRef MyGraphics As System.Drawing.Graphics) As Boolean
 
@@ -246,7 +247,7 @@ Partial Public NotInheritable Class EFASTPrint2006
         'Print the page to printer if requested
         If PrintPaper Then
             If CompressImage = True Then
-                PrintPageWithCompression(MyGraphics, theJobNumber, tlBar)
+                If Not PrintPageWithCompression(MyGraphics, theJobNumber, tlBar) Then Return False
             Else
                 MyGraphics.PageUnit = GraphicsUnit.Document
                 If myPrintToFile = True Then

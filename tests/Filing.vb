@@ -64,6 +64,16 @@ Public Module Waiting
         Return True
     End Function
 
+    ' Runs the probe in an application domain of its own, with static state of its own.
+    Public Function InOwnDomain(Of TProbe As MarshalByRefObject, TResult)(ByVal run As Func(Of TProbe, TResult)) As TResult
+        Dim domain As AppDomain = AppDomain.CreateDomain(GetType(TProbe).Name, Nothing, AppDomain.CurrentDomain.SetupInformation)
+        Try
+            Return run(CType(domain.CreateInstanceAndUnwrap(GetType(TProbe).Assembly.FullName, GetType(TProbe).FullName), TProbe))
+        Finally
+            AppDomain.Unload(domain)
+        End Try
+    End Function
+
     ' Runs the jobs through a spooler of its own and stops it once each job's last outcome came.
     Public Sub Spool(ByVal compress As Boolean, ParamArray filings() As Filing)
         Dim spooler As New PrintSpooler

@@ -132,12 +132,6 @@ Public Class PrintTests
 
     <Fact>
     Public Sub FormImagesAreCachedFromTheResourceFile()
-        Dim domain As AppDomain = AppDomain.CreateDomain("form images", Nothing, AppDomain.CurrentDomain.SetupInformation)
-        Try
-            Dim probe As FormImageProbe = CType(domain.CreateInstanceAndUnwrap(GetType(FormImageProbe).Assembly.FullName, GetType(FormImageProbe).FullName), FormImageProbe)
-            Assert.Equal({False, True}, probe.Run())
-        Finally
-            AppDomain.Unload(domain)
-        End Try
+        Assert.Equal({False, True}, InOwnDomain(Function(probe As FormImageProbe) probe.Run()))
     End Sub
 End Class

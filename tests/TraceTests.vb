@@ -26,15 +26,9 @@ Public Class TraceTests
 
     <Fact>
     Public Sub TheConsoleGetsTheLinesAtOrAboveItsLevel()
-        Dim domain As AppDomain = AppDomain.CreateDomain("console", Nothing, AppDomain.CurrentDomain.SetupInformation)
-        Try
-            Dim probe As ConsoleProbe = CType(domain.CreateInstanceAndUnwrap(GetType(ConsoleProbe).Assembly.FullName, GetType(ConsoleProbe).FullName), ConsoleProbe)
-            Dim output As String = probe.Run()
-            Assert.Contains("ePrintJobOutcome: UnableToReadFileForELFAppend", output)
-            Assert.DoesNotContain("ELFFilingSaved", output)
-        Finally
-            AppDomain.Unload(domain)
-        End Try
+        Dim output As String = InOwnDomain(Function(probe As ConsoleProbe) probe.Run())
+        Assert.Contains("ePrintJobOutcome: UnableToReadFileForELFAppend", output)
+        Assert.DoesNotContain("ELFFilingSaved", output)
     End Sub
 
     <Fact>
