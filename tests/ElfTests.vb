@@ -55,21 +55,14 @@ Public Class ElfTests
     End Sub
 
     <Fact>
-    Public Sub CreatesTheDolWithTransmissionAndRecap()
-        Dim f As Filing = Filing.Sample()
-        f.Job.CreateDOL = True
-        Assert.Equal(0, f.Job.CreateELF(1, False))
-        Dim dol As List(Of String) = Records(File.ReadAllText(f.Folder & "ACME.DOL"))
-        Assert.Equal("TRANS,HDR,FIL,FIL,FIL,SCH,SCH,SUM,RECAP", Kinds(dol))
-        Assert.Equal("0064****TRANSTEST 654321123456789 DOCX 2006", dol(0).TrimEnd(" "c, "#"c))
-        Assert.Equal("0064****RECAPTEST 654321123456789" & "000001" & "000000" & "0000" & "000000000007  #", dol(8))
-    End Sub
-
-    <Fact>
-    Public Sub AppendingKeepsOneTransmissionAndARecapOfBoth()
+    Public Sub CreatesTheDolAndAppendsKeepingOneTransmissionAndARecapOfBoth()
         Dim first As Filing = Filing.Sample()
         first.Job.CreateDOL = True
         Assert.Equal(0, first.Job.CreateELF(1, False))
+        Dim created As List(Of String) = Records(File.ReadAllText(first.Folder & "ACME.DOL"))
+        Assert.Equal("TRANS,HDR,FIL,FIL,FIL,SCH,SCH,SUM,RECAP", Kinds(created))
+        Assert.Equal("0064****TRANSTEST 654321123456789 DOCX 2006", created(0).TrimEnd(" "c, "#"c))
+        Assert.Equal("0064****RECAPTEST 654321123456789" & "000001" & "000000" & "0000" & "000000000007  #", created(8))
         Dim second As Filing = Filing.Sample()
         second.Job.ELFCreateLocation = first.Folder
         Assert.Equal(0, second.Job.CreateELF(2, True))
