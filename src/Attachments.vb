@@ -165,13 +165,13 @@ Partial Public Class Attachments
 
     Private Sub System_Collections_IList_Insert(ByVal index As Integer, ByVal value As Object) Implements System.Collections.IList.Insert
         If ISValidType(value) Then
-            MyBase.BaseAdd(CStr(value.Key), value)
+            Me.Add(GetStrongType(value))
         End If
     End Sub
 
     Private ReadOnly Property System_Collections_IList_IsFixedSize() As Boolean Implements System.Collections.IList.IsFixedSize
         Get
-            Return MyBase.BaseGetAllValues.IsFixedSize
+            Return False
         End Get
     End Property
 
@@ -201,7 +201,7 @@ Partial Public Class Attachments
     End Sub
 
     Private Sub System_Collections_IList_RemoveAt(ByVal index As Integer) Implements System.Collections.IList.RemoveAt
-        MyBase.BaseRemove(CStr(index))
+        _RemoveAt(index)
     End Sub
 
     ''' <summary>
@@ -215,6 +215,7 @@ Partial Public Class Attachments
             ' "a.pdf" on page 3 added when Count is 2 is stored as "a.pdf-32". Count makes
             ' repeated file/page pairs get distinct keys.
             MyBase.BaseAdd(value.FileName & "-" & value.PageIndex.ToString & MyBase.Count.ToString, value)
+            Return MyBase.Count - 1
         Else
             ' Tracing runs only when the error level is enabled. Frame 0 of a fresh StackTrace
             ' is this method, so the logged name is Add.

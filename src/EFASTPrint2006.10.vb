@@ -447,6 +447,14 @@ Partial Public NotInheritable Class EFASTPrint2006
             End If
         End If
 
+        ' An attachment that could not be copied fails the filing; Copy_Attachments has raised
+        ' its message. A modem filing is then left unencrypted in the temporary folder.
+        If Not bReturn Then
+            Me.RaiseProcessStatusEvent(theJobNumber.ToString, ThePrintJobName, CONST_ERROR_20008, Now.ToString, ePrintJobOutcome.UnableToCreateOrAppendELF)
+            CreateELF = 20008
+            Exit Function
+        End If
+
         oSchedules.Dispose()
         oSchedule = Nothing
 

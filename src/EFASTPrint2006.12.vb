@@ -293,7 +293,7 @@ ErrHandler:
             Return "5  "
 
          Case Else
-            Return "  "
+            Return "   "
       End Select
    End Function
     ''' <summary>

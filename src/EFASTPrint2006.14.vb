@@ -15,7 +15,12 @@ Partial Public NotInheritable Class EFASTPrint2006
         ' not lost.
         myPrintSeparatorPageComplete = False
         aPrintDocument.DocumentName = "Separator Page for " & ThePrintJobName
-        aPrintDocument.Print()
+        Try
+            aPrintDocument.Print()
+        Catch
+            aPrintDocument.Dispose()
+            Throw
+        End Try
         ' Returns only after the flag turns true, checking it every 10 ms. The flag is private, so
         ' only code in this class can end the wait.
         While Not myPrintSeparatorPageComplete

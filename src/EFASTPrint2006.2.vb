@@ -691,8 +691,9 @@ Partial Public NotInheritable Class EFASTPrint2006
                     strMsg &= "The EFAST Print assembly is unable to continue and will now terminate."
                     MsgBox(strMsg)
                     ' Application.Exit asks the Windows Forms message loops to close. It does not
-                    ' stop this method, and execution continues past this point.
+                    ' stop this method, which reports the failed load.
                     Application.Exit()
+                    Return False
                 End Try
             End If
             If TraceWrapper.DoTrace(TraceLevel.Verbose) Then
@@ -746,15 +747,15 @@ Partial Public NotInheritable Class EFASTPrint2006
                     dr2(intRow) = dr(intRow)
                 Next
                 intRow = dt.Columns.Count - 1
-                If dr("DisplayFormat") Is Nothing = False Then
+                If Not IsDBNull(dr("DisplayFormat")) Then
                     If CStr(dr("DisplayFormat")) = "0##" Then
-                        strAction = CStr(dr2(intRow))
+                        strAction = dr2(intRow).ToString
                         ' Each action is appended as a "Name:Argument:Level|" token, so one field
                         ' can carry several actions.
                         strAction = strAction & "DisplayFormat:0##:Caution|"
                         dr2(intRow) = strAction
                     ElseIf CStr(dr("DisplayFormat")) = "0#-#######" Then
-                        strAction = CStr(dr2(intRow))
+                        strAction = dr2(intRow).ToString
                         strAction = strAction & "DisplayFormat:0#-#######:Warning|"
                         dr2(intRow) = strAction
                     End If
@@ -762,13 +763,13 @@ Partial Public NotInheritable Class EFASTPrint2006
                 ' Every row that passes the RowFilter is page 1 and DATE, so this token is added
                 ' to each copied row.
                 If (dr("Page") Is Nothing = False And dr("Page") Is Nothing = False) AndAlso CStr(dr("Page")) = "1" And CStr(dr("TYPE")) = "DATE" Then
-                    strAction = CStr(dr2(intRow))
+                    strAction = dr2(intRow).ToString
                     strAction = strAction & "PYB_PYE:X:Error|"
                     dr2(intRow) = strAction
                 End If
                 ' The Unknown token is a fallback for rows that gained no other action.
-                If dr2(intRow) Is Nothing OrElse CStr(dr2(intRow)).Length = 0 Then
-                    strAction = CStr(dr2(intRow))
+                If dr2(intRow) Is Nothing OrElse dr2(intRow).ToString.Length = 0 Then
+                    strAction = dr2(intRow).ToString
                     strAction = strAction & "Unknown:X:Unknown|"
                     dr2(intRow) = strAction
                 End If

@@ -132,10 +132,9 @@ Partial Public NotInheritable Class EFASTPrint2006
 
 
         Catch ex As Exception
-            ' Exceptions end here and are not rethrown. The event carries the exception message
-            ' with an "Unable to ProcessFiling:" prefix, while the success event above sends an
-            ' empty message.
-            RaiseProcessStatusEvent(theJobNumber.ToString(), thePrintJobName, "Unable to ProcessFiling: " & ex.Message, Now.ToString(), ePrintJobOutcome.FilingProcessed)
+            ' Exceptions end here and are not rethrown. The failure event carries the exception
+            ' message with an "Unable to ProcessFiling:" prefix.
+            RaiseProcessStatusEvent(theJobNumber.ToString(), thePrintJobName, "Unable to ProcessFiling: " & ex.Message, Now.ToString(), ePrintJobOutcome.UnableToProcessFiling)
             If DoTrace(TraceLevel.Warning) Then
                 Dim st As New StackTrace(True)
                 Dim sf As StackFrame = st.GetFrame(0)
@@ -446,7 +445,7 @@ Partial Public NotInheritable Class EFASTPrint2006
         Dim v As Integer
 
         ' Copy 24 bit bitmap to Imaging.BitmapData
-        Dim hBmp8_24 As New Bitmap(w, h, PixelFormat.Format32bppArgb)
+        Dim hBmp8_24 As Bitmap
         hBmp8_24 = CType(hBmp8.Clone, Bitmap)
         ' CopyBitmap locks the clone as 24bpp, so m_PixBytes holds three bytes per pixel with each
         ' row padded to its stride, whatever the clone's own format.
@@ -475,10 +474,8 @@ Partial Public NotInheritable Class EFASTPrint2006
                 aryProcessed(v) = CByte(iDummy8)
             Next x
 
-            ' Move pointer if image Odd height
-            If w < h Then
-                nSrcPix = nSrcPix + 2
-            End If
+            ' Move pointer past the row's padding to the start of the next source row
+            nSrcPix = (y + 1) * m_RowSizeBytes
 
         Next y
 

@@ -68,7 +68,7 @@ Partial Public NotInheritable Class EFASTPrint2006
                 ("Select Capacity From Win32_PhysicalMemory")
 
                 For Each obj In searcher.Get
-                    osVersion = DirectCast(obj.GetPropertyValue("Capacity"), ULong)
+                    osVersion = osVersion + DirectCast(obj.GetPropertyValue("Capacity"), ULong)
                 Next
                 sSys = sSys + osVersion.ToString + "|"
 
@@ -148,8 +148,8 @@ Partial Public NotInheritable Class EFASTPrint2006
                 sSys = sSys & (vbCrLf)
             End Try
 
-            searcher.Dispose()
-            obj.Dispose()
+            If searcher IsNot Nothing Then searcher.Dispose()
+            If obj IsNot Nothing Then obj.Dispose()
             prDoc.Dispose()
             psrc = Nothing
 

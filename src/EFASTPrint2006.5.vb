@@ -217,6 +217,7 @@ Err_Block:
             e.DrawString("COPY ONLY", myFont, myBrush, myRectf, myFormat)
             myFont.Dispose()
             myFormat.Dispose()
+            myBrush.Dispose()
         End If
 
         If TraceWrapper.DoTrace(TraceLevel.Verbose) Then
@@ -268,6 +269,7 @@ Err_Block:
                 myFont.Dispose()
             End If
         End If
+        myBrush.Dispose()
 
         If TraceWrapper.DoTrace(TraceLevel.Verbose) Then
             Dim st As New StackTrace(True)
@@ -507,9 +509,11 @@ Err_Block:
                     pageEllHeight = 3120
                 End If
             End If
+            myFont.Dispose()
             myFont = New Font("Courier New", 12)
             myRectf = New RectangleF(20, lineThickness, pageHeaderWidth, 50)
             e.DrawString(_Pages.Item(PageIndex).PageHeader, myFont, Brushes.Black, myRectf, myFormat)
+            myFont.Dispose()
             ' VB treats Nothing as equal to "", so a page with no footer also takes the
             ' single-line branch.
             If pageHeader(1) = "" Then
@@ -532,6 +536,8 @@ Err_Block:
                     Format(_Pages.Item(PageIndex).FormID, "00") & Format(PageIndex, "00") & "_" & Format(PRINT_PAGEINDEX, "0000") & " " & Now.ToString
             LogThis(String.Concat(imageText))
             myFont.Dispose()
+            myFormat.Dispose()
+            myPen.Dispose()
         Catch exPaintPage As Exception
             imageText = "Failed to print image: " & m_strImageLocation & "\" & _
             Format(_Pages.Item(PageIndex).FormID, "00") & Format(PageIndex, "00") & "_" & Format(PRINT_PAGEINDEX, "0000") & " " & exPaintPage.Message & " " & Now.ToString

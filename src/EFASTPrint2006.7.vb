@@ -61,9 +61,12 @@ Partial Public NotInheritable Class EFASTPrint2006
             Else
                 Dim myTempImage As Bitmap
                 myTempImage = CompressImageTo8Bit(myImage)
-                multiPageTIFBitmap.SaveAdd(myTempImage, myEncoderParameters)
+                Try
+                    multiPageTIFBitmap.SaveAdd(myTempImage, myEncoderParameters)
+                Finally
+                    myTempImage.Dispose()
+                End Try
                 myImage.Dispose()
-                myTempImage.Dispose()
             End If
 
             First = False
@@ -169,9 +172,10 @@ Partial Public NotInheritable Class EFASTPrint2006
 
             x.FormatFlags = StringFormatFlags.NoClip
 
-            'Draw it...
-            myImgGraphicPrintFast.DrawString(m_strDraftMessage, draftfont, Brushes.Black, theRectF, x)
+            'Draw it on the page, since the page bitmap was already drawn there above
+            MyGraphics.DrawString(m_strDraftMessage, draftfont, Brushes.Black, theRectF, x)
             draftfont.Dispose()
+            x.Dispose()
             System.Windows.Forms.Application.DoEvents()
 
         ElseIf theAgencyNum < 32 Then
@@ -229,7 +233,7 @@ Partial Public NotInheritable Class EFASTPrint2006
 
             _Barcode.MessageBuffer = theDocName
             _Barcode.Preferences = clsTalBarClass.cfPreference.Use_Background_Color_Attribute Or clsTalBarClass.cfPreference.Insert_Bearbars
-            _Barcode.Preferences = clsTalBarClass.cfPreference.Human_Readable
+            _Barcode.Preferences = _Barcode.Preferences Or clsTalBarClass.cfPreference.Human_Readable
             _Barcode.XPosInInches = 2.4
             _Barcode.YPosInInches = 9.7
             rtnCode = _Barcode.Print_Barcode

@@ -74,7 +74,7 @@ Partial Public NotInheritable Class EFASTPrint2006
                 TheBackGroundDrawingImage = New Drawing.Bitmap(2550, 3300)
             End If
 
-            Dim rectDestRect As New Rectangle(0, 0, 2550, 3300)
+            Dim rectDestRect As New Rectangle(0, 0, TheBackGroundDrawingImage.Width, TheBackGroundDrawingImage.Height)
             With Graphics.FromImage(TheBackGroundDrawingImage)
                 .FillRectangle(Brushes.White, rectDestRect)
                 .Dispose()
@@ -132,6 +132,7 @@ Partial Public NotInheritable Class EFASTPrint2006
             ' Draw string to screen.
             MyNewSmgraphics.DrawString(Me.m_strDraftMessage, OurFont, Brushes.Black, rectF1, sf)
             OurFont.Dispose()
+            sf.Dispose()
             ' Lets queued window messages be processed before the rest of the page work.
             System.Windows.Forms.Application.DoEvents()
         Else
@@ -259,7 +260,7 @@ Partial Public NotInheritable Class EFASTPrint2006
                     Me.m_strImageLocation = Application.StartupPath & "\Images"
                     Directory.CreateDirectory(Me.m_strImageLocation)
                 Catch ex2 As Exception
-                    RaiseProcessStatusEvent(theJobNumber.ToString, Me.ThePrintJobName, ErrorString, Now.ToString, ePrintJobOutcome.UnableToSaveImage)
+                    RaiseProcessStatusEvent(theJobNumber.ToString, Me.ThePrintJobName, ex2.Message, Now.ToString, ePrintJobOutcome.UnableToSaveImage)
                     LogThis("UnableToSaveImage: " & Me.m_strImageLocation & "\" & Format(MyFormID, "00") & Format(MyPageNumber, "00") & "_" & Format(PRINT_PAGEINDEX, "0000") & "  Error: Unable to save image file: " & ex2.Message)
                     If TraceWrapper.DoTrace(TraceLevel.Warning) Then
                         Dim CallStack As New StackTrace(True)
@@ -275,6 +276,7 @@ Partial Public NotInheritable Class EFASTPrint2006
             ' The save runs even when folder creation failed, and any exception it throws is
             ' caught below.
             If SaveImageToCompressedTIFFile(MyOldSmGraphics, Me.m_strImageLocation) Then
+                SaveImageEx = True
                 LogThis("Saved Image: " & Me.m_strImageLocation & "\" & Format(MyFormID, "00") & Format(MyPageNumber, "00") & "_" & Format(PRINT_PAGEINDEX, "0000") & " " & Now.ToString)
                 If TraceWrapper.DoTrace(TraceLevel.Info) Then
                     Dim CallStack As New StackTrace(True)
@@ -283,7 +285,7 @@ Partial Public NotInheritable Class EFASTPrint2006
                 End If
             Else
 
-                RaiseProcessStatusEvent(theJobNumber.ToString, Me.ThePrintJobName, ErrorString, Now.ToString, ePrintJobOutcome.UnableToSaveImage)
+                RaiseProcessStatusEvent(theJobNumber.ToString, Me.ThePrintJobName, "Unable to save image file", Now.ToString, ePrintJobOutcome.UnableToSaveImage)
                 LogThis("UnableToSaveImage: " & Me.m_strImageLocation & "\" & Format(MyFormID, "00") & Format(MyPageNumber, "00") & "_" & Format(PRINT_PAGEINDEX, "0000"))
                 If TraceWrapper.DoTrace(TraceLevel.Warning) Then
                     Dim CallStack As New StackTrace(True)
@@ -294,7 +296,7 @@ Partial Public NotInheritable Class EFASTPrint2006
             End If
 
         Catch ex As Exception
-            RaiseProcessStatusEvent(theJobNumber.ToString, Me.ThePrintJobName, ErrorString, Now.ToString, ePrintJobOutcome.UnableToSaveImage)
+            RaiseProcessStatusEvent(theJobNumber.ToString, Me.ThePrintJobName, ex.Message, Now.ToString, ePrintJobOutcome.UnableToSaveImage)
             LogThis("UnableToSaveImage: " & Me.m_strImageLocation & "\" & Format(MyFormID, "00") & Format(MyPageNumber, "00") & "_" & Format(PRINT_PAGEINDEX, "0000") & "  Error: " & ex.Message)
             If TraceWrapper.DoTrace(TraceLevel.Warning) Then
                 Dim CallStack As New StackTrace(True)
@@ -313,7 +315,7 @@ Partial Public NotInheritable Class EFASTPrint2006
         MyOldSmImage.Dispose()
         MyNewSmgraphics.Dispose()
 
-        Return False
+        Return SaveImageEx
 
     End Function
 #End Region

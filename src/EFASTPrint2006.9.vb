@@ -110,11 +110,14 @@ Partial Public NotInheritable Class EFASTPrint2006
             ' drawn rather than cut off.
             strngfmt.FormatFlags = 16384
             myImgGraphicPrintFast.DrawString(m_strDraftMessage, theFont, Drawing.Brushes.Black, rectf, strngfmt)
+            theFont.Dispose()
+            strngfmt.Dispose()
             If Not RLECompressImageAndPerhapsPrint(newBit, theJobNumber) Then
                 If blnNoFormAvailable Then tempBitMap.Dispose()
+                myImgGraphicPrintFast.Dispose()
+                newBmp.Dispose()
                 Return False
             End If
-            theFont.Dispose()
             Windows.Forms.Application.DoEvents()
         Else
 
@@ -122,6 +125,8 @@ Partial Public NotInheritable Class EFASTPrint2006
 
             If Not RLECompressImageAndPerhapsPrint(newBit, theJobNumber) Then
                 If blnNoFormAvailable Then tempBitMap.Dispose()
+                myImgGraphicPrintFast.Dispose()
+                newBmp.Dispose()
                 Return False
             Else
                 LogThis("Printed Image with Compression: " & m_strImageLocation & "\" & Format(testFormID, "00") & Format(satisfiedPageIndex, "00") & "_" & Format(PRINT_PAGEINDEX, "0000") & " " & Now.ToString)
@@ -149,6 +154,7 @@ Partial Public NotInheritable Class EFASTPrint2006
                 _Barcode.XPosInInches = 0.5
                 _Barcode.YPosInInches = 8.2
                 ret = _Barcode.Print_2DBarcode
+                If ret <> 0 Then RaiseProcessStatusEvent(theJobNumber.ToString, ThePrintJobName, GetTalBarErrString(ret), Now.ToString, ePrintJobOutcome.UnableToRender2DBarcodeSave)
                 Windows.Forms.Application.DoEvents()
                 If TraceWrapper.DoTrace(TraceLevel.Verbose) Then
                     Dim st As New Diagnostics.StackTrace(True)
@@ -186,6 +192,7 @@ Partial Public NotInheritable Class EFASTPrint2006
         newBmp.Dispose()
         newBit.Dispose()
         myImgGraphicPrintFast.Dispose()
+        If blnNoFormAvailable Then tempBitMap.Dispose()
         Return True
     End Function
 #End Region
@@ -360,6 +367,7 @@ Partial Public NotInheritable Class EFASTPrint2006
                 TraceWrapper.TracePrintCom("Writing draft message '" & m_strDraftMessage & "'", TraceLevel.Verbose, frame.GetMethod.Name)
             End If
             theFont.Dispose()
+            strngfmt.Dispose()
         Else
 
             'Do not print bar code or visual code on separator page
@@ -399,6 +407,7 @@ Partial Public NotInheritable Class EFASTPrint2006
                 _Barcode.XPosInInches = 2.4
                 _Barcode.YPosInInches = 9.7
                 ret = _Barcode.Print_Barcode
+                If ret <> 0 Then RaiseProcessStatusEvent(theJobNumber.ToString, ThePrintJobName, GetTalBarErrString(ret), Now.ToString, ePrintJobOutcome.UnableToRender1DBarcodeSave)
                 If TraceWrapper.DoTrace(TraceLevel.Verbose) Then
                     Dim st As New System.Diagnostics.StackTrace(True)
                     Dim frame As System.Diagnostics.StackFrame = st.GetFrame(0)
@@ -407,6 +416,7 @@ Partial Public NotInheritable Class EFASTPrint2006
                 Windows.Forms.Application.DoEvents()
             End If
         End If
+        If blnNoFormAvailable Then tempBitMap.Dispose()
 
     End Function
 #End Region
@@ -483,6 +493,7 @@ Partial Public NotInheritable Class EFASTPrint2006
             End If
             Return True
         Catch mierror As Exception
+            If myimageHandle <> IntPtr.Zero Then DeleteObject(myimageHandle)
             RaiseProcessStatusEvent(theJobNumber.ToString, ThePrintJobName, "Cannot compress bitmap: " & mierror.Message, Now.ToString, ePrintJobOutcome.UnableToCompressImage)
             If TraceWrapper.DoTrace(TraceLevel.Warning) Then
                 Dim st As New System.Diagnostics.StackTrace(True)

@@ -485,8 +485,8 @@ Partial Public NotInheritable Class EFASTPrint2006
 
     End Function
     ''' <summary>
-    ''' Disposes every cached bitmap and returns False when nothing is cached. Only the bitmaps are
-    ''' disposed; the array and its keys are left in place.
+    ''' Disposes every cached bitmap and returns False when nothing is cached. The cache is emptied
+    ''' with them, so a later lookup loads the image again.
     ''' </summary>
     Public Shared Function DisposeAllFormImages() As Boolean
 
@@ -503,6 +503,7 @@ Partial Public NotInheritable Class EFASTPrint2006
                 aFormImage = Nothing
             End If
         Next
+        myFormImages = Nothing
 
         Return True
 

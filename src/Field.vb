@@ -136,9 +136,6 @@ Public Class Field
                 ' Alphanumeric values are cut to the maximum length and accepted, with only a
                 ' status event. Returning here skips the double-space stripping below.
                 Case "alphanumeric"
-                    ' 2007-06-27 Added
-                    ' make sure ElmLen is not exceeded
-                    intDe = Left(intDe, CInt(_intFieldLength))
                     ' _Parent must be a Page whose Parent is an EFASTPrint2006, or this cast
                     ' raises an error and control goes to ErrorHandler.
                     Dim aPrintJob As EFASTPrint2006 = CType(CType(_Parent, Page).Parent, EFASTPrint2006)
@@ -152,6 +149,9 @@ Public Class Field
                         Dim stackFrame As Diagnostics.StackFrame = stackTrace.GetFrame(0)
                         TraceWrapper.TracePrintCom(strMessage, Diagnostics.TraceLevel.Info, stackFrame.GetMethod.Name)
                     End If
+                    ' 2007-06-27 Added
+                    ' make sure ElmLen is not exceeded
+                    intDe = Left(intDe, CInt(_intFieldLength))
                     _strValue = intDe
                     Return True
                 ' Any other type that is too long is rejected with message 10010, and the stored

@@ -207,14 +207,14 @@ Partial Public Class Fields : Inherits Collections.Specialized.NameObjectCollect
     End Sub
     Private Sub ISampleListIFace_Insert1(ByVal index As Integer, ByVal value As Object) Implements System.Collections.IList.Insert
         If Me.ISValidType(value) Then
-            ' The index is not used. The Field is appended under value.Key through BaseAdd, which
-            ' accepts a key already present and leaves value.Parent as it was.
-            Me.BaseAdd(CType(value.Key, String), value)
+            ' The index is not used. The Field is appended through Add, with its duplicate-key
+            ' rule and Parent.
+            Me.Add(GetStrongType(value))
         End If
     End Sub
     Private ReadOnly Property FixedSize() As Boolean Implements Collections.IList.IsFixedSize
         Get
-            Return Me.BaseGetAllValues.IsFixedSize
+            Return False
         End Get
     End Property
 
@@ -236,7 +236,7 @@ Partial Public Class Fields : Inherits Collections.Specialized.NameObjectCollect
     End Sub
 
     Private Sub IList1_RemoveAt1(ByVal index As Integer) Implements Collections.IList.RemoveAt
-        Me.BaseRemove(CType(index, String))
+        _RemoveAt(index)
 
     End Sub
 
@@ -325,13 +325,12 @@ Partial Public Class Fields : Inherits Collections.Specialized.NameObjectCollect
     ''' <param name="value">Field to be added to the current collection</param>
     ''' <returns>Position of the object in the current collection</returns>
     Public Function Add(ByVal value As Field) As Integer
-        ' Parent is assigned before the duplicate check, so a rejected Field still has its Parent
-        ' replaced.
-        value.Parent = Me.Parent
         ' The default NameObjectCollectionBase keys are case-insensitive, so "Field1" and "FIELD1"
         ' count as the same key here.
         If MyBase.BaseGet(value.Key()) Is Nothing Then
+            value.Parent = Me.Parent
             MyBase.BaseAdd(value.Key(), value)
+            Return MyBase.Count - 1
 
         Else
             If TraceWrapper.DoTrace(Diagnostics.TraceLevel.Error) Then

@@ -48,7 +48,7 @@ Public Class Pages
     Private myParent As EFASTPrint2006
     ''' <summary>
     ''' Set only when every field on every page has passed. After that, ValidateFieldData returns
-    ''' True at once without rechecking.
+    ''' True at once without rechecking, until AddItem adds a page.
     ''' </summary>
     Private myHasFieldDataBeenValidated As Boolean = False
 
@@ -173,6 +173,7 @@ Public Class Pages
             End If
         End If
         myEFAST_DS = aEFAST_DS_
+        myHasFieldDataBeenValidated = False
         If TraceWrapper.DoTrace(TraceLevel.Verbose) Then
             Dim st As New StackTrace(True)
             Dim sf As StackFrame = st.GetFrame(0)

@@ -44,6 +44,8 @@ Public NotInheritable Class PrintJob
             myEFASTPrint2006 = anEFASTPrint2006
             myIsCancelled = False
         Catch ex As Exception
+            ' Without a print object there is no job to queue.
+            Throw
         End Try
     End Sub
 

@@ -92,7 +92,7 @@ Public NotInheritable Class PrintSpooler
                             TraceWrapper.TracePrintCom("Beginning processing print job '" + myActivePrintJob.TheName, TraceLevel.Info, sf.GetMethod.Name)
                         End If
 
-                        ' The result is not checked, and failures appear only in the trace.
+                        ' The result is not checked; a failure raises UnableToPrintFiling for the job.
                         PrintFiling(myActivePrintJob.TheJobNumber, myActivePrintJob.TheName, myActivePrintJob.TheCompressImage)
 
                         If TraceWrapper.DoTrace(TraceLevel.Info) Then
@@ -184,6 +184,7 @@ Public NotInheritable Class PrintSpooler
                 TraceWrapper.TracePrintCom("Error in '" + myActivePrintJob.TheName + "' : " +
                                             ex.Message, TraceLevel.Warning, sf.GetMethod.Name)
             End If
+            myActivePrintJob.TheEFASTPrint2006.RaiseProcessStatusEvent(CStr(theJobNumber), thePrintJobName, ex.Message, Now.ToString, EFASTPrint2006.ePrintJobOutcome.UnableToPrintFiling)
             Return False
         End Try
     End Function

@@ -123,7 +123,7 @@ Public Class Schedules
     End Sub
     Private ReadOnly Property _IsFixedSize() As Boolean Implements IList.IsFixedSize
         Get
-            Return MyBase.BaseGetAllValues.IsFixedSize
+            Return False
         End Get
     End Property
     Private ReadOnly Property _IsReadOnly() As Boolean Implements IList.IsReadOnly
@@ -140,7 +140,7 @@ Public Class Schedules
         End If
     End Sub
     Private Sub _RemoveAt(ByVal index As Integer) Implements IList.RemoveAt
-        MyBase.BaseRemove(CStr(index))
+        MyBase.BaseRemoveAt(index)
     End Sub
     Public Function Add(ByVal value As Schedule) As Integer
         Dim lngSchOccur As Int64
@@ -169,9 +169,9 @@ Public Class Schedules
             ' gets page occurrence 2.
             value.Page_Occurrence = lngPageOccur
             ' The duplicate check above tests value.Key, while the key stored here is built
-            ' separately from FormID, "-", page number and current count, with no separator before
-            ' the count. Form 12, page "3", count 4 gives "12-34".
-            MyKey = value.FormID.ToString & "-" & value.PageNumber.ToString & MyBase.Count.ToString
+            ' separately from FormID, page number and current count, each after a "-". Form 12,
+            ' page "3", count 4 gives "12-3-4".
+            MyKey = value.FormID.ToString & "-" & value.PageNumber.ToString & "-" & MyBase.Count.ToString
             MyBase.BaseAdd(MyKey, value)
             ' BaseAdd appends, so the new entry's position is Count - 1. NewIndex reports it.
             _intNewIndex = MyBase.Count - 1

@@ -84,9 +84,14 @@ Public NotInheritable Class TraceWrapper
             End If
             myTextFileListenerTraceSwitch.Level = CType(Value, TraceLevel)
             Dim currentTime As String = Now.ToString
-            ' Every set above 0 opens a new file and adds another listener. Separators in the time
-            ' text are replaced with underscores so it can form part of the file name.
+            ' Every set above 0 closes the previous file and listener, then opens a new file.
+            ' Separators in the time text are replaced with underscores so it can form part of the
+            ' file name.
             If Value > 0 Then
+                If myTextFileListener IsNot Nothing Then
+                    Trace.Listeners.Remove(myTextFileListener)
+                    myTextFileListener.Close()
+                End If
                 currentTime = currentTime.Replace(":"c, "_"c)
                 currentTime = currentTime.Replace(","c, "_"c)
                 currentTime = currentTime.Replace(" "c, "_"c)
@@ -123,9 +128,8 @@ Public NotInheritable Class TraceWrapper
             End If
             myConsoleListenerTraceSwitch.Level = CType(Value, TraceLevel)
             If Value > 0 Then
-                ' Runs on every set above 0, so the same console listener can end up in
-                ' Trace.Listeners more than once.
-                Trace.Listeners.Add(myConsoleListener)
+                ' The console listener is added once, however often the level is set.
+                If Not Trace.Listeners.Contains(myConsoleListener) Then Trace.Listeners.Add(myConsoleListener)
             End If
         End Set
     End Property

@@ -226,9 +226,10 @@ Friend Class ValidationAction
                 Return True
             End If
         Catch ex As System.Exception
-            ' A year that is not a number, such as "ABCD0101", gets the same message.
-            ' didValidationFail stays True and e is not changed here.
+            ' A year that is not a number, such as "ABCD0101", gets the same message and outcome.
+            ' didValidationFail stays True.
             sMessage = "The plan year begin date and the plan year end date must indicate a year greater than 1900"
+            e = EFASTPrint2006.ePrintJobOutcome.InvalidPYB_PYEYear
             Return True
         End Try
     End Function

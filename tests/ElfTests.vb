@@ -46,12 +46,21 @@ Public Class ElfTests
         Assert.Contains(EFASTPrint2006.ePrintJobOutcome.ELFFilingSaved, f.Outcomes)
     End Sub
 
-    <Fact>
-    Public Sub AMissingAttachmentFileRaises20008()
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub AMissingAttachmentFileFailsTheFilingWith20008(ByVal modem As Boolean)
         Dim f As Filing = Filing.Sample()
+        If modem Then
+            f.Job.TransmissionType = TransType.Modem
+            f.Job.EncryptionKey = "SECRET"
+            f.Job.CreateDOL = True
+        End If
         f.Job.Attachments.Add(New Attachment With {.Attachment_Format = Att_Format.PDF, .AttachTo = Att_To.Filing, .FileName = f.Folder & "missing.pdf"})
-        f.Job.CreateELF(1, False)
+        Assert.Equal(20008, f.Job.CreateELF(1, False))
         Assert.Contains(20008, f.Messages)
+        Assert.Contains(EFASTPrint2006.ePrintJobOutcome.UnableToCreateOrAppendELF, f.Outcomes)
+        Assert.DoesNotContain(EFASTPrint2006.ePrintJobOutcome.ELFFilingSaved, f.Outcomes)
     End Sub
 
     <Fact>

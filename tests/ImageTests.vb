@@ -47,6 +47,19 @@ Public Class ImageTests
     End Sub
 
     <Fact>
+    Public Sub TheLandscapeSystemPageIsSavedWhiteAcross()
+        Dim f As New Filing
+        f.Job.ThePrintJobType = EFASTPrint2006.ePrintJobType.PrintWithOptions
+        f.Job.ThePrintWithOptionsJobTypeSaveImages = True
+        f.Job.TheELFOption = EFASTPrint2006.eELF.NoELF
+        f.AddPage(Pages.FormTypes.SystemForms, 2)
+        Spool(False, f)
+        Dim page As Bitmap = Frames(f)(0)
+        Assert.Equal(3300, page.Width)
+        Assert.Equal(Color.White.ToArgb, page.GetPixel(3200, 1200).ToArgb)
+    End Sub
+
+    <Fact>
     Public Sub SavingFollowedByTheElf()
         Dim f As Filing = WithOptions(False, EFASTPrint2006.eELF.CreateELF)
         Spool(False, f)

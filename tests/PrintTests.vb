@@ -104,6 +104,7 @@ Public Class PrintTests
     Public Sub PrintingToAFileAsksTheUser(ByVal key As String)
         Dim f As Filing = PrintOnly()
         f.Job.OutputFilename = f.Folder & "filing.ps"
+        f.Job.DraftMessage = "DRAFT COPY"
         Using user As Process = Process.Start("xdotool", "search --sync --name ^Print$ key --window %1 " & key)
             Spool(False, f)
             user.WaitForExit()
@@ -113,6 +114,8 @@ Public Class PrintTests
             Dim postScript As String = IO.File.ReadAllText(f.Folder & "filing.ps")
             Assert.StartsWith("%!PS", postScript)
             Assert.Contains("%%Pages: 5", postScript)
+            Run("ps2pdf", f.Folder & "filing.ps " & f.Folder & "filing.pdf")
+            Assert.Contains("DRAFT COPY", Text(f.Folder & "filing.pdf", 1))
         Else
             Assert.Equal({Outcome.InEFASTQueue, Outcome.PrintingStarted, Outcome.PrintJobCancelledByUser}, f.Outcomes.ToArray)
             Assert.False(IO.File.Exists(f.Folder & "filing.ps"))
@@ -126,12 +129,18 @@ Public Class PrintTests
             Dim f As Filing = PrintOnly()
             Dim before As Boolean = f.Job.DisposeAllFormImages_
             Spool(False, f)
-            Return {before, f.Job.DisposeAllFormImages_}
+            Dim disposed As Boolean = f.Job.DisposeAllFormImages_
+            Dim saved As Filing = Filing.Sample()
+            saved.Job.ThePrintJobType = EFASTPrint2006.ePrintJobType.PrintWithOptions
+            saved.Job.ThePrintWithOptionsJobTypeSaveImages = True
+            saved.Job.TheELFOption = EFASTPrint2006.eELF.NoELF
+            Spool(False, saved)
+            Return {before, disposed, saved.Outcomes.Contains(Outcome.FilingSaved)}
         End Function
     End Class
 
     <Fact>
-    Public Sub FormImagesAreCachedFromTheResourceFile()
-        Assert.Equal({False, True}, InOwnDomain(Function(probe As FormImageProbe) probe.Run()))
+    Public Sub FormImagesAreCachedFromTheResourceFileAndLoadedAgainOnceDisposed()
+        Assert.Equal({False, True, True}, InOwnDomain(Function(probe As FormImageProbe) probe.Run()))
     End Sub
 End Class

@@ -50,6 +50,23 @@ Public Class SpoolerTests
     End Sub
 
     <Fact>
+    Public Sub APageAddedAfterValidationIsValidatedOnTheNextRun()
+        Dim f As Filing = Job(32, EFASTPrint2006.ePrintJobType.CreateElfJobType)
+        Spool(False, f)
+        f.AddPage(Pages.FormTypes.ScheduleA, 1, "INS-CARRIER-NAIC-CODE", "1A")
+        Spool(False, f)
+        Assert.Equal({Outcome.InEFASTQueue, Outcome.ELFFilingSaved, Outcome.InEFASTQueue, Outcome.NumericValueExpectedForField}, f.Outcomes.ToArray)
+    End Sub
+
+    <Fact>
+    Public Sub AJobWithoutAPrintObjectIsNotQueued()
+        Assert.Throws(Of NullReferenceException)(Function() PrintSpooler.AddPrintJobToSpooler(Nothing, False))
+        Dim after As Filing = Job(51, EFASTPrint2006.ePrintJobType.CreateElfJobType)
+        Spool(False, after)
+        Assert.Equal({Outcome.InEFASTQueue, Outcome.ELFFilingSaved}, after.Outcomes.ToArray)
+    End Sub
+
+    <Fact>
     Public Sub OutcomesWaitForTheCallersStatusUpdate()
         Dim answered As Filing = Job(41, EFASTPrint2006.ePrintJobType.CreateElfJobType)
         Dim unanswered As Filing = Job(42, EFASTPrint2006.ePrintJobType.CreateElfJobType)
