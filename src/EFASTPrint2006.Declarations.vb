@@ -24,8 +24,7 @@ Partial Public NotInheritable Class EFASTPrint2006
         ' Returns only after the flag turns true, checking it every 10 ms. The flag is private, so
         ' only code in this class can end the wait.
         While Not myPrintSeparatorPageComplete
-            ' The constant holds 10, so this sleeps 10 ms between checks.
-            Threading.Thread.Sleep(m_def_DraftFontSize)
+            Threading.Thread.Sleep(10)
         End While
         If DoTrace(TraceLevel.Verbose) Then
             Dim myStack As New StackTrace(True)

@@ -424,7 +424,7 @@ Partial Public NotInheritable Class EFASTPrint2006
 #Region " RECompressImageAndPrint "
 
     ''' <summary>
-    ''' Sends a separator page with the fixed arguments 0 and mciFormCount and ends the page itself.
+    ''' Sends a separator page with the fixed arguments 0 and FormSource and ends the page itself.
     ''' This differs from RLECompressImageAndPerhapsPrint, whose caller ends the page after the
     ''' barcodes. If compression throws, it raises UnableToCompressImage and returns False.
     ''' </summary>
@@ -433,7 +433,7 @@ Partial Public NotInheritable Class EFASTPrint2006
 
         Try
             myimageHandle = aBitmapIn.GetHbitmap()
-            myRLECompress.RLECompressAndPrint(myimageHandle.ToInt64, 0, mciFormCount)
+            myRLECompress.RLECompressAndPrint(myimageHandle.ToInt64, 0, PaperSourceKind.FormSource)
             DeleteObject(myimageHandle)
             myRLECompress.EndPage()
             If TraceWrapper.DoTrace(TraceLevel.Verbose) Then
@@ -510,9 +510,9 @@ Partial Public NotInheritable Class EFASTPrint2006
 
     ''' <summary>
     ''' Maps a tray name to a PaperSourceKind. Names match after Trim and UCase, and the first
-    ''' matching source wins. An unknown name returns 15, the same value the separator page is sent
-    ''' with. An empty name returns zero, the default of the return type. A name of only spaces is
-    ''' not empty here, so it gets 15.
+    ''' matching source wins. An unknown name returns FormSource, the same value the separator page
+    ''' is sent with. An empty name returns zero, the default of the return type. A name of only
+    ''' spaces is not empty here, so it gets FormSource.
     ''' </summary>
     Private Function GetTrayType(ByVal inTrayName As String) As PaperSourceKind
         If inTrayName <> "" Then
@@ -527,7 +527,7 @@ Partial Public NotInheritable Class EFASTPrint2006
             Next
 
             If foundTray = False Then
-                GetTrayType = mciFormCount
+                GetTrayType = PaperSourceKind.FormSource
             End If
         End If
     End Function

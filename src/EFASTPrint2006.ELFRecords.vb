@@ -398,14 +398,14 @@ ErrHandler:
                 ' counter stops at 41, so at most 40 lines (3200 characters) are written, and any
                 ' text beyond that is left out of the record.
                 Do While Len(strAttachmentFile) > 80 And intFLTCounter <> 41
-                    strLocationRecord = strLocationRecord & "[" & CStr((intFLTCounter - 1) * m_def_DraftFontSize + 100) & "]"
+                    strLocationRecord = strLocationRecord & "[" & CStr((intFLTCounter - 1) * 10 + 100) & "]"
                     strLocationRecord = strLocationRecord & Mid(strAttachmentFile, 1, 80)
                     strAttachmentFile = Mid(strAttachmentFile, 81)
                     intFLTCounter = intFLTCounter + 1
                 Loop
 
                 If Len(strAttachmentFile) > 0 And intFLTCounter <> 41 Then
-                    strLocationRecord = strLocationRecord & "[" & CStr((intFLTCounter - 1) * m_def_DraftFontSize + 100) & "]"
+                    strLocationRecord = strLocationRecord & "[" & CStr((intFLTCounter - 1) * 10 + 100) & "]"
                     strLocationRecord = strLocationRecord & strAttachmentFile
                 End If
 

@@ -553,7 +553,7 @@ Partial Public NotInheritable Class EFASTPrint2006
             'Print Vendor Key If Specified
             PRINTER_LeftMargin = 25 '.25" since other forms offset 1/4-inch . EFAST modules move P2P line down past letterhead
             'IF form has been created to use header area, move down this many lines at standard 1/12 line- per-inch
-            PRINTER_TopMargin = mciFormCount
+            PRINTER_TopMargin = 15
             'Starting with page 0 to number of pages 
             PRINT_PAGEINDEX = 0
             Process_VendorKey()
