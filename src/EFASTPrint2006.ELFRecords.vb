@@ -3,12 +3,6 @@ Option Explicit On
 
 Imports RlecompressLib
 
-
-
-Imports EFAST.User_Layouts
-Imports EFAST.Error_Strings
-Imports EFAST.Print_Constants
-
 Partial Public NotInheritable Class EFASTPrint2006
 
    Private mstrSpecialFieldName As String

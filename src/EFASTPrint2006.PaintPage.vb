@@ -1,5 +1,3 @@
-Imports EFAST.EFASTUtils
-
 Partial Public NotInheritable Class EFASTPrint2006
 
 #Region "Events"

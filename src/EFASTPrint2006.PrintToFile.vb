@@ -9,7 +9,6 @@ Imports TalBar
 Imports System.Diagnostics
 Imports System.Drawing.Imaging
 Imports System.Runtime.InteropServices
-Imports TracingMaster.TraceWrapper
 
 Partial Public NotInheritable Class EFASTPrint2006
     Implements IDisposable
