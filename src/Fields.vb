@@ -202,28 +202,28 @@ Partial Public Class Fields : Inherits Collections.Specialized.NameObjectCollect
             End If
         End Set
     End Property
-    Private Sub AnyIList_Clear() Implements System.Collections.IList.Clear
+    Private Sub System_Collections_IList_Clear() Implements System.Collections.IList.Clear
         Clear()
     End Sub
-    Private Sub ISampleListIFace_Insert1(ByVal index As Integer, ByVal value As Object) Implements System.Collections.IList.Insert
+    Private Sub System_Collections_IList_Insert(ByVal index As Integer, ByVal value As Object) Implements System.Collections.IList.Insert
         If Me.ISValidType(value) Then
             ' The index is not used. The Field is appended through Add, with its duplicate-key
             ' rule and Parent.
             Me.Add(GetStrongType(value))
         End If
     End Sub
-    Private ReadOnly Property FixedSize() As Boolean Implements Collections.IList.IsFixedSize
+    Private ReadOnly Property System_Collections_IList_IsFixedSize() As Boolean Implements Collections.IList.IsFixedSize
         Get
             Return False
         End Get
     End Property
 
-    Private ReadOnly Property IsReadOnly1() As Boolean Implements Collections.IList.IsReadOnly
+    Private ReadOnly Property System_Collections_IList_IsReadOnly() As Boolean Implements Collections.IList.IsReadOnly
         Get
             Return Me.IsReadOnly
         End Get
     End Property
-    Private Sub Remove1(ByVal value As Object) Implements Collections.IList.Remove
+    Private Sub System_Collections_IList_Remove(ByVal value As Object) Implements Collections.IList.Remove
         If Me.ISValidType(value) Then
             Dim intIndex As Integer
             intIndex = Me.IndexOf(value)
@@ -235,7 +235,7 @@ Partial Public Class Fields : Inherits Collections.Specialized.NameObjectCollect
         MyBase.BaseRemoveAt(index)
     End Sub
 
-    Private Sub IList1_RemoveAt1(ByVal index As Integer) Implements Collections.IList.RemoveAt
+    Private Sub System_Collections_IList_RemoveAt(ByVal index As Integer) Implements Collections.IList.RemoveAt
         _RemoveAt(index)
 
     End Sub
@@ -256,8 +256,8 @@ Partial Public Class Fields : Inherits Collections.Specialized.NameObjectCollect
             Catch ex As Exception
                 If TraceWrapper.DoTrace(Diagnostics.TraceLevel.Error) Then
                     Dim trace As New Diagnostics.StackTrace(True)
-                    Dim trace1 As Diagnostics.StackFrame = trace.GetFrame(0)
-                    TraceWrapper.TracePrintCom("ItemByKey unable to get strong type: " & ex.Message, Diagnostics.TraceLevel.Error, trace1.GetMethod.Name)
+                    Dim frame As Diagnostics.StackFrame = trace.GetFrame(0)
+                    TraceWrapper.TracePrintCom("ItemByKey unable to get strong type: " & ex.Message, Diagnostics.TraceLevel.Error, frame.GetMethod.Name)
                 End If
                 ItemByKey = Nothing
             End Try
@@ -274,8 +274,8 @@ Partial Public Class Fields : Inherits Collections.Specialized.NameObjectCollect
             Catch ex As Exception
                 If TraceWrapper.DoTrace(Diagnostics.TraceLevel.Error) Then
                     Dim trace As New Diagnostics.StackTrace(True)
-                    Dim trace1 As Diagnostics.StackFrame = trace.GetFrame(0)
-                    TraceWrapper.TracePrintCom("The key " & key & " is invalid in the current collection: " & ex.Message, Diagnostics.TraceLevel.Error, trace1.GetMethod.Name)
+                    Dim frame As Diagnostics.StackFrame = trace.GetFrame(0)
+                    TraceWrapper.TracePrintCom("The key " & key & " is invalid in the current collection: " & ex.Message, Diagnostics.TraceLevel.Error, frame.GetMethod.Name)
                 End If
                 Throw New Exception("The key " & key & " is invalid in the current collection!")
             End Try
@@ -296,8 +296,8 @@ Partial Public Class Fields : Inherits Collections.Specialized.NameObjectCollect
             Catch ex As Exception
                 If TraceWrapper.DoTrace(Diagnostics.TraceLevel.Error) Then
                     Dim trace As New Diagnostics.StackTrace(True)
-                    Dim trace1 As Diagnostics.StackFrame = trace.GetFrame(0)
-                    TraceWrapper.TracePrintCom("Unable to get strong type: " & ex.Message, Diagnostics.TraceLevel.Error, trace1.GetMethod.Name)
+                    Dim frame As Diagnostics.StackFrame = trace.GetFrame(0)
+                    TraceWrapper.TracePrintCom("Unable to get strong type: " & ex.Message, Diagnostics.TraceLevel.Error, frame.GetMethod.Name)
                 End If
                 ItemByIndex = Nothing
             End Try
@@ -311,8 +311,8 @@ Partial Public Class Fields : Inherits Collections.Specialized.NameObjectCollect
             Catch ex As Exception
                 If TraceWrapper.DoTrace(Diagnostics.TraceLevel.Error) Then
                     Dim trace As New Diagnostics.StackTrace(True)
-                    Dim trace1 As Diagnostics.StackFrame = trace.GetFrame(0)
-                    TraceWrapper.TracePrintCom("The index " & index & " is invalid in the current collection: " & ex.Message, Diagnostics.TraceLevel.Error, trace1.GetMethod.Name)
+                    Dim frame As Diagnostics.StackFrame = trace.GetFrame(0)
+                    TraceWrapper.TracePrintCom("The index " & index & " is invalid in the current collection: " & ex.Message, Diagnostics.TraceLevel.Error, frame.GetMethod.Name)
                 End If
                 Throw New Exception("The index " & index & " is invalid in the current collection!")
             End Try
@@ -335,8 +335,8 @@ Partial Public Class Fields : Inherits Collections.Specialized.NameObjectCollect
         Else
             If TraceWrapper.DoTrace(Diagnostics.TraceLevel.Error) Then
                 Dim trace As New Diagnostics.StackTrace(True)
-                Dim trace1 As Diagnostics.StackFrame = trace.GetFrame(0)
-                TraceWrapper.TracePrintCom("The Key you are attempting to insert already exists in this collection.", Diagnostics.TraceLevel.Error, trace1.GetMethod.Name)
+                Dim frame As Diagnostics.StackFrame = trace.GetFrame(0)
+                TraceWrapper.TracePrintCom("The Key you are attempting to insert already exists in this collection.", Diagnostics.TraceLevel.Error, frame.GetMethod.Name)
             End If
             Throw New ArgumentException("The Key you are attempting to insert already exists in this collection")
         End If
@@ -353,8 +353,8 @@ Partial Public Class Fields : Inherits Collections.Specialized.NameObjectCollect
         If value Is Nothing Then
             If TraceWrapper.DoTrace(Diagnostics.TraceLevel.Error) Then
                 Dim trace As New Diagnostics.StackTrace(True)
-                Dim trace1 As Diagnostics.StackFrame = trace.GetFrame(0)
-                TraceWrapper.TracePrintCom("Value is nothing in ISValidType", Diagnostics.TraceLevel.Error, trace1.GetMethod.Name)
+                Dim frame As Diagnostics.StackFrame = trace.GetFrame(0)
+                TraceWrapper.TracePrintCom("Value is nothing in ISValidType", Diagnostics.TraceLevel.Error, frame.GetMethod.Name)
             End If
             ' ISValidType never returns False. Invalid input always throws, so callers' If
             ' branches only guard the valid path.
@@ -364,8 +364,8 @@ Partial Public Class Fields : Inherits Collections.Specialized.NameObjectCollect
         If Not TypeOf value Is Field Then
             If TraceWrapper.DoTrace(Diagnostics.TraceLevel.Error) Then
                 Dim trace As New Diagnostics.StackTrace(True)
-                Dim trace1 As Diagnostics.StackFrame = trace.GetFrame(0)
-                TraceWrapper.TracePrintCom("Type is not field in ISValidType", Diagnostics.TraceLevel.Error, trace1.GetMethod.Name)
+                Dim frame As Diagnostics.StackFrame = trace.GetFrame(0)
+                TraceWrapper.TracePrintCom("Type is not field in ISValidType", Diagnostics.TraceLevel.Error, frame.GetMethod.Name)
             End If
             Throw New ArgumentException("Collection member must be of type Field", "value")
         End If
