@@ -7,20 +7,19 @@ Partial Public NotInheritable Class EFASTPrint2006
 
 #Region "PrintPageWithCompression"
     Private Function PrintPageWithCompression(ByRef MyGraphics As System.Drawing.Graphics, ByVal theJobNumber As Integer, ByRef _Barcode As TalBar.clsTalBarClass) As Boolean
-        Dim errLet As String
+        Dim errorText As String
         Dim theBarCodeString As String
         Dim rectBitmapBounds As Rectangle
         Dim bgGraphic As System.Drawing.Graphics
-        Dim testFormID As Integer
-        Dim testPageNumber As Integer
+        Dim formID As Integer
+        Dim templateIndex As Integer
         Dim visualCodeString As String
         Dim ret As Integer
         Dim blnNoFormAvailable As Boolean = False
         Dim localLeftMargin As Int16
         Dim localTopMargin As Int16
-        Dim newBit As System.Drawing.Bitmap
         Dim newBmp As Drawing.Bitmap
-        Dim satisfiedPageIndex As Integer
+        Dim pageNumber As Integer
 
         ' Worked example: a margin of 25 gives -75. The result is Int16, so a margin above 10922
         ' overflows.
@@ -29,7 +28,7 @@ Partial Public NotInheritable Class EFASTPrint2006
 
         Dim tempBitMap As Bitmap
 
-        tempBitMap = GetPreLoadedFormImage(testFormID, satisfiedPageIndex, testPageNumber)
+        tempBitMap = GetPreLoadedFormImage(formID, pageNumber, templateIndex)
 
         If myIsValidFormID = False Then
             RaiseProcessStatusEvent(theJobNumber.ToString, ThePrintJobName, "Invalid form ID greater than 32. Print job cancelled.", Now.ToString, ePrintJobOutcome.InvalidFormID)
@@ -40,7 +39,7 @@ Partial Public NotInheritable Class EFASTPrint2006
         ' blnNoFormAvailable marks it as created here, so only this bitmap is disposed on the
         ' failure paths.
         If tempBitMap Is Nothing Then
-            If (_Pages.Item(satisfiedPageIndex - 1).FormID = 32 And _Pages.Item(satisfiedPageIndex - 1).PageNumber = 2) Then
+            If (_Pages.Item(pageNumber - 1).FormID = 32 And _Pages.Item(pageNumber - 1).PageNumber = 2) Then
                 myIsLandscapeOrientation = True
                 ' Width and height swap for the landscape page. The rectangle must match the
                 ' bitmap, or the white fill leaves part of it transparent.
@@ -69,8 +68,7 @@ Partial Public NotInheritable Class EFASTPrint2006
         ' below, one unit is one pixel, so the margins, the draft rectangle and the bitmap share
         ' the same coordinates.
         newBmp.SetResolution(300, 300)
-        newBit = newBmp
-        myImgGraphicPrintFast = Graphics.FromImage(newBit)
+        myImgGraphicPrintFast = Graphics.FromImage(newBmp)
         myImgGraphicPrintFast.PageUnit = GraphicsUnit.Document
         myImgGraphicPrintFast.DrawImage(tempBitMap, CInt(localLeftMargin), CInt(localTopMargin))
         ' Each DoEvents lets queued window messages run mid-page. Handlers must not change
@@ -106,13 +104,12 @@ Partial Public NotInheritable Class EFASTPrint2006
                 'default to Left System.Drawing.StringAlignment.Near
                 strngfmt.Alignment = StringAlignment.Near
             End If
-            ' 16384 is StringFormatFlags.NoClip, so text that overflows the rectangle is still
-            ' drawn rather than cut off.
-            strngfmt.FormatFlags = 16384
+            ' With NoClip, text that overflows the rectangle is still drawn rather than cut off.
+            strngfmt.FormatFlags = StringFormatFlags.NoClip
             myImgGraphicPrintFast.DrawString(m_strDraftMessage, theFont, Drawing.Brushes.Black, rectf, strngfmt)
             theFont.Dispose()
             strngfmt.Dispose()
-            If Not RLECompressImageAndPerhapsPrint(newBit, theJobNumber) Then
+            If Not RLECompressImageAndPerhapsPrint(newBmp, theJobNumber) Then
                 If blnNoFormAvailable Then tempBitMap.Dispose()
                 myImgGraphicPrintFast.Dispose()
                 newBmp.Dispose()
@@ -123,24 +120,24 @@ Partial Public NotInheritable Class EFASTPrint2006
 
             Windows.Forms.Application.DoEvents()
 
-            If Not RLECompressImageAndPerhapsPrint(newBit, theJobNumber) Then
+            If Not RLECompressImageAndPerhapsPrint(newBmp, theJobNumber) Then
                 If blnNoFormAvailable Then tempBitMap.Dispose()
                 myImgGraphicPrintFast.Dispose()
                 newBmp.Dispose()
                 Return False
             Else
-                LogThis("Printed Image with Compression: " & m_strImageLocation & "\" & Format(testFormID, "00") & Format(satisfiedPageIndex, "00") & "_" & Format(PRINT_PAGEINDEX, "0000") & " " & Now.ToString)
+                LogThis("Printed Image with Compression: " & m_strImageLocation & "\" & Format(formID, "00") & Format(pageNumber, "00") & "_" & Format(PRINT_PAGEINDEX, "0000") & " " & Now.ToString)
                 If TraceWrapper.DoTrace(TraceLevel.Verbose) Then
                     Dim st As New Diagnostics.StackTrace(True)
                     Dim frame As Diagnostics.StackFrame = st.GetFrame(0)
-                    TraceWrapper.TracePrintCom("Printed Image with Compression: " & m_strImageLocation & "\" & Format(testFormID, "00") & Format(satisfiedPageIndex, "00") & "_" & Format(PRINT_PAGEINDEX, "0000") & " " & Now.ToString, TraceLevel.Verbose, frame.GetMethod.Name)
+                    TraceWrapper.TracePrintCom("Printed Image with Compression: " & m_strImageLocation & "\" & Format(formID, "00") & Format(pageNumber, "00") & "_" & Format(PRINT_PAGEINDEX, "0000") & " " & Now.ToString, TraceLevel.Verbose, frame.GetMethod.Name)
                 End If
             End If
 
             Windows.Forms.Application.DoEvents()
             ' Form IDs of 32 and up get no barcodes; the other drawing path marks this as the
             ' separator page.
-            If testFormID < 32 Then
+            If formID < 32 Then
                 'Add to print buffer the 2D Barcode  1325 is max we can set buffer could be up to 1822
                 theBarCodeString = Left(BuildBarcodeString(PRINT_PAGEINDEX), 1325) & Chr(0)
                 ' The cut to 1325 characters happens before Chr(0) is appended, so the buffer
@@ -164,7 +161,7 @@ Partial Public NotInheritable Class EFASTPrint2006
                 ' Worked example: form 5, page index 3 gives "05" & "06" & vendor ID & "03" & "0".
                 ' Mid on VALID_YEAR 2006 takes its last two digits. A Nothing vendor ID drops out
                 ' of the string.
-                visualCodeString = Format(testFormID, "00") & Mid(VALID_YEAR, 3, 2) & _VendorID & Format(satisfiedPageIndex, "00") & "0"
+                visualCodeString = Format(formID, "00") & Mid(VALID_YEAR, 3, 2) & _VendorID & Format(pageNumber, "00") & "0"
                 visualCodeString = GenerateChecksum(visualCodeString)
                 _Barcode.MessageBuffer = visualCodeString
                 _Barcode.Preferences = 2 'This tells the 1D barcode not to calculate and pad checksum on end
@@ -172,12 +169,12 @@ Partial Public NotInheritable Class EFASTPrint2006
                 _Barcode.YPosInInches = 9.7
                 ret = _Barcode.Print_Barcode
                 If ret <> 0 Then
-                    errLet = GetTalBarErrString(ret)
-                    RaiseProcessStatusEvent(theJobNumber.ToString, ThePrintJobName, errLet, Now.ToString, ePrintJobOutcome.UnableToRender2DBarcodeSave)
+                    errorText = GetTalBarErrString(ret)
+                    RaiseProcessStatusEvent(theJobNumber.ToString, ThePrintJobName, errorText, Now.ToString, ePrintJobOutcome.UnableToRender2DBarcodeSave)
                     If TraceWrapper.DoTrace(TraceLevel.Warning) Then
                         Dim st As New Diagnostics.StackTrace(True)
                         Dim frame As Diagnostics.StackFrame = st.GetFrame(0)
-                        TraceWrapper.TracePrintCom("Unable to print to file 1D bar code:" & Format(testFormID, "00") & Format(satisfiedPageIndex, "00") & "_" & Format(PRINT_PAGEINDEX, "0000") & "  Error: Unable to print to file 1D barcode: " & errLet, TraceLevel.Warning, frame.GetMethod.Name)
+                        TraceWrapper.TracePrintCom("Unable to print to file 1D bar code:" & Format(formID, "00") & Format(pageNumber, "00") & "_" & Format(PRINT_PAGEINDEX, "0000") & "  Error: Unable to print to file 1D barcode: " & errorText, TraceLevel.Warning, frame.GetMethod.Name)
                     End If
                 End If
                 If TraceWrapper.DoTrace(TraceLevel.Verbose) Then
@@ -190,7 +187,6 @@ Partial Public NotInheritable Class EFASTPrint2006
         End If
         myRLECompress.EndPage()
         newBmp.Dispose()
-        newBit.Dispose()
         myImgGraphicPrintFast.Dispose()
         If blnNoFormAvailable Then tempBitMap.Dispose()
         Return True
@@ -240,7 +236,6 @@ Partial Public NotInheritable Class EFASTPrint2006
         gblnSaveImages = SaveImage
 
         'Print the page to hard drive if requested
-        Dim errLet As Boolean = False
         Dim localLeftMargin As Int16
         Dim localTopMargin As Int16
 
@@ -282,14 +277,14 @@ Partial Public NotInheritable Class EFASTPrint2006
     ''' </summary>
     Private Function PrintPaperNotToFile(ByRef MyGraphics As System.Drawing.Graphics, ByVal theJobNumber As Integer, ByRef _Barcode As TalBar.clsTalBarClass) As Boolean
         MyGraphics.PageUnit = GraphicsUnit.Document
-        Dim errLet As String
+        Dim errorText As String
         Dim localLeftMargin As Int16
         Dim localTopMargin As Int16
-        Dim testFormID As Integer
-        Dim testPageNumber As Integer
+        Dim formID As Integer
+        Dim templateIndex As Integer
         Dim ret As Integer
         Dim theBarcodeString As String
-        Dim satisfiedPageIndex As Integer
+        Dim pageNumber As Integer
         gblnSaveImages = False
 
         Dim blnNoFormAvailable As Boolean = False
@@ -299,7 +294,7 @@ Partial Public NotInheritable Class EFASTPrint2006
 
         Dim tempBitMap As Bitmap
 
-        tempBitMap = GetPreLoadedFormImage(testFormID, satisfiedPageIndex, testPageNumber)
+        tempBitMap = GetPreLoadedFormImage(formID, pageNumber, templateIndex)
 
         If myIsValidFormID = False Then
             RaiseProcessStatusEvent(theJobNumber.ToString, ThePrintJobName, "Invalid form ID greater than 32. Print job cancelled.", Now.ToString, ePrintJobOutcome.InvalidFormID)
@@ -359,7 +354,7 @@ Partial Public NotInheritable Class EFASTPrint2006
                 'default to Left System.Drawing.StringAlignment.Near
                 strngfmt.Alignment = StringAlignment.Near
             End If
-            strngfmt.FormatFlags = 16384
+            strngfmt.FormatFlags = StringFormatFlags.NoClip
             MyGraphics.DrawString(m_strDraftMessage, theFont, System.Drawing.Brushes.Black, rectf, strngfmt)
             If TraceWrapper.DoTrace(TraceLevel.Verbose) Then
                 Dim st As New System.Diagnostics.StackTrace(True)
@@ -371,26 +366,26 @@ Partial Public NotInheritable Class EFASTPrint2006
         Else
 
             'Do not print bar code or visual code on separator page
-            If testFormID < 32 Then
+            If formID < 32 Then
 
                 'Add to print buffer the 2D Barcode
-                Dim mygraph As IntPtr = MyGraphics.GetHdc
-                MyGraphics.ReleaseHdc(mygraph)
+                Dim theHDC As IntPtr = MyGraphics.GetHdc
+                MyGraphics.ReleaseHdc(theHDC)
                 theBarcodeString = Left(BuildBarcodeString(PRINT_PAGEINDEX), 1325) & Chr(0)
                 _Barcode.MessageBuffer2D = theBarcodeString
-                _Barcode.OutputHDC = mygraph.ToInt64
+                _Barcode.OutputHDC = theHDC.ToInt64
                 _Barcode.Preferences = 65536
                 _Barcode.XPosInInches = 0.5
                 _Barcode.YPosInInches = 8.2
                 ret = _Barcode.Print_2DBarcode
                 If ret <> 0 Then
-                    errLet = GetTalBarErrString(ret)
-                    RaiseProcessStatusEvent(theJobNumber.ToString, ThePrintJobName, errLet, Now.ToString, ePrintJobOutcome.UnableToRender2DBarcodeSave)
-                    LogThis("Unable to print 2D bar code: " & Format(testFormID, "00") & Format(satisfiedPageIndex, "00") & "_" & Format(PRINT_PAGEINDEX, "0000") & "  Error: Unable print 2 D barcode: " & errLet)
+                    errorText = GetTalBarErrString(ret)
+                    RaiseProcessStatusEvent(theJobNumber.ToString, ThePrintJobName, errorText, Now.ToString, ePrintJobOutcome.UnableToRender2DBarcodeSave)
+                    LogThis("Unable to print 2D bar code: " & Format(formID, "00") & Format(pageNumber, "00") & "_" & Format(PRINT_PAGEINDEX, "0000") & "  Error: Unable print 2 D barcode: " & errorText)
                     If TraceWrapper.DoTrace(TraceLevel.Warning) Then
                         Dim st As New System.Diagnostics.StackTrace(True)
                         Dim frame As System.Diagnostics.StackFrame = st.GetFrame(0)
-                        TraceWrapper.TracePrintCom("UnableToRender2DBarcodeSave: \" & Format(testFormID, "00") & Format(satisfiedPageIndex, "00") & "_" & Format(PRINT_PAGEINDEX, "0000") & "  Error: Unable to print to file 2 D barcode: " & errLet, TraceLevel.Warning, frame.GetMethod.Name)
+                        TraceWrapper.TracePrintCom("UnableToRender2DBarcodeSave: \" & Format(formID, "00") & Format(pageNumber, "00") & "_" & Format(PRINT_PAGEINDEX, "0000") & "  Error: Unable to print to file 2 D barcode: " & errorText, TraceLevel.Warning, frame.GetMethod.Name)
                     End If
                 End If
                 If TraceWrapper.DoTrace(TraceLevel.Verbose) Then
@@ -400,7 +395,7 @@ Partial Public NotInheritable Class EFASTPrint2006
                 End If
                 Windows.Forms.Application.DoEvents()
                 Dim visualCodeString As String
-                visualCodeString = Format(testFormID, "00") & Mid(VALID_YEAR, 3, 2) & _VendorID & Format(satisfiedPageIndex, "00") & "0"
+                visualCodeString = Format(formID, "00") & Mid(VALID_YEAR, 3, 2) & _VendorID & Format(pageNumber, "00") & "0"
                 visualCodeString = GenerateChecksum(visualCodeString)
                 _Barcode.MessageBuffer = visualCodeString
                 _Barcode.Preferences = 2 'This tells the 1D barcode not to calculate and pad checksum on end

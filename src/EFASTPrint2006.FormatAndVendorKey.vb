@@ -23,7 +23,7 @@ Partial Public NotInheritable Class EFASTPrint2006
                                     vbCrLf & _
                                     vbCrLf & _
                                     vbCrLf
-        Dim osVersion As ULong
+        Dim totalMemory As ULong
         Dim obj As ManagementObject
         Dim searcher As ManagementObjectSearcher
         Dim sOperatingSystem As String
@@ -35,7 +35,7 @@ Partial Public NotInheritable Class EFASTPrint2006
         Dim iSysDefSource As Short
         Dim psrc As PaperSource
 
-        Dim smAssemName() As Reflection.Module
+        Dim smModules() As Reflection.Module
         Dim smCurrAssem As Reflection.Assembly
         Dim smCurrMod As Reflection.Module
 
@@ -68,9 +68,9 @@ Partial Public NotInheritable Class EFASTPrint2006
                 ("Select Capacity From Win32_PhysicalMemory")
 
                 For Each obj In searcher.Get
-                    osVersion = osVersion + DirectCast(obj.GetPropertyValue("Capacity"), ULong)
+                    totalMemory = totalMemory + DirectCast(obj.GetPropertyValue("Capacity"), ULong)
                 Next
-                sSys = sSys + osVersion.ToString + "|"
+                sSys = sSys + totalMemory.ToString + "|"
 
                 sSys = sSys + _
                 (System.Windows.Forms.Screen.PrimaryScreen.Bounds.Width).ToString + _
@@ -118,8 +118,8 @@ Partial Public NotInheritable Class EFASTPrint2006
             End Try
 
             Try
-                smAssemName = Reflection.Assembly.GetExecutingAssembly().GetModules(False)
-                smCurrMod = smAssemName(0)
+                smModules = Reflection.Assembly.GetExecutingAssembly().GetModules(False)
+                smCurrMod = smModules(0)
                 smCurrAssem = smCurrMod.Assembly
                 sSys = sSys + smCurrAssem.FullName
             Catch eSysOS As Exception

@@ -294,18 +294,16 @@ Err_Block:
 
         Dim myField As Field
         Dim myFont As Font
-        Dim pageEllHeight As Single
+        Dim footerTop As Single
         Dim myFormat As StringFormat
-        Dim lineThickness As Single
-        Dim myPen As Pen
+        Dim headerTop As Single
         Dim myRectf As RectangleF
         Dim imageText As String
-        Dim pageHeader() As String
-        Dim pageHeaderStartPos As Long
+        Dim footerLines() As String
+        Dim footerSplitPos As Long
         Dim pageHeaderWidth As Long
         Try
             myFormat = New StringFormat
-            myPen = New Pen(Brushes.Black)
             If TraceWrapper.DoTrace(TraceLevel.Info) Then
                 Dim st As New StackTrace(True)
                 Dim sf As StackFrame = st.GetFrame(0)
@@ -463,18 +461,18 @@ Err_Block:
 
             myFont = New Font("Courier New", 8)
             myFormat.Alignment = StringAlignment.Center
-            ReDim pageHeader(1)
+            ReDim footerLines(1)
             If Not _Pages.Item(PageIndex).PageFooter Is Nothing Then
-                pageHeaderStartPos = InStr(_Pages.Item(PageIndex).PageFooter, "::")
+                footerSplitPos = InStr(_Pages.Item(PageIndex).PageFooter, "::")
                 ' The footer splits at the first "::" into two lines. "ABC::DEF" gives InStr 4, so
                 ' line one is "ABC" and line two is the last 8 - 5 = 3 characters, "DEF". A "::"
                 ' at the very start, or none at all, keeps the whole footer on one line.
-                If pageHeaderStartPos > 1 Then
-                    pageHeader(0) = Left$(_Pages.Item(PageIndex).PageFooter, pageHeaderStartPos - 1)
-                    pageHeader(1) = Microsoft.VisualBasic.Right$(_Pages.Item(PageIndex).PageFooter, Len(_Pages.Item(PageIndex).PageFooter) - (pageHeaderStartPos + 1))
+                If footerSplitPos > 1 Then
+                    footerLines(0) = Left$(_Pages.Item(PageIndex).PageFooter, footerSplitPos - 1)
+                    footerLines(1) = Microsoft.VisualBasic.Right$(_Pages.Item(PageIndex).PageFooter, Len(_Pages.Item(PageIndex).PageFooter) - (footerSplitPos + 1))
                 Else
-                    pageHeader(0) = _Pages.Item(PageIndex).PageFooter
-                    pageHeader(1) = ""
+                    footerLines(0) = _Pages.Item(PageIndex).PageFooter
+                    footerLines(1) = ""
                 End If
             End If
 
@@ -491,41 +489,41 @@ Err_Block:
             ' Saved images place the header 80 units down and the portrait footer at 3195, while
             ' printed pages use 5 and 3120. The landscape footer is 2250 either way.
             If gblnSaveImages = True Then
-                lineThickness = 80
+                headerTop = 80
 
                 If myIsLandscapeOrientation Then
-                    pageEllHeight = 2250
+                    footerTop = 2250
                 Else
-                    pageEllHeight = 3195
+                    footerTop = 3195
                 End If
             Else
-                lineThickness = 5
+                headerTop = 5
 
                 If myIsLandscapeOrientation Then
-                    pageEllHeight = 2250
+                    footerTop = 2250
                 Else
-                    pageEllHeight = 3120
+                    footerTop = 3120
                 End If
             End If
             myFont.Dispose()
             myFont = New Font("Courier New", 12)
-            myRectf = New RectangleF(20, lineThickness, pageHeaderWidth, 50)
+            myRectf = New RectangleF(20, headerTop, pageHeaderWidth, 50)
             e.DrawString(_Pages.Item(PageIndex).PageHeader, myFont, Brushes.Black, myRectf, myFormat)
             myFont.Dispose()
             ' VB treats Nothing as equal to "", so a page with no footer also takes the
             ' single-line branch.
-            If pageHeader(1) = "" Then
+            If footerLines(1) = "" Then
                 myFont = New Font("Courier New", 12)
-                myRectf = New RectangleF(20, pageEllHeight, pageHeaderWidth, 50)
-                e.DrawString(pageHeader(0), myFont, Brushes.Black, myRectf, myFormat)
+                myRectf = New RectangleF(20, footerTop, pageHeaderWidth, 50)
+                e.DrawString(footerLines(0), myFont, Brushes.Black, myRectf, myFormat)
             Else
                 myFont = New Font("Courier New", 6)
-                myRectf = New RectangleF(20, pageEllHeight - 6, pageHeaderWidth, 50)
-                e.DrawString(pageHeader(0), myFont, Brushes.Black, myRectf, myFormat)
+                myRectf = New RectangleF(20, footerTop - 6, pageHeaderWidth, 50)
+                e.DrawString(footerLines(0), myFont, Brushes.Black, myRectf, myFormat)
 
                 Dim yHeight As Single = myFont.GetHeight(e)
-                myRectf = New System.Drawing.RectangleF(20, pageEllHeight - 6 + yHeight * 0.75, pageHeaderWidth, 50)
-                e.DrawString(pageHeader(1), myFont, System.Drawing.Brushes.Black, myRectf, myFormat)
+                myRectf = New System.Drawing.RectangleF(20, footerTop - 6 + yHeight * 0.75, pageHeaderWidth, 50)
+                e.DrawString(footerLines(1), myFont, System.Drawing.Brushes.Black, myRectf, myFormat)
             End If
 
             ' The logged name packs FormID, PageIndex and PRINT_PAGEINDEX. Form 6, page 3 and
@@ -535,7 +533,6 @@ Err_Block:
             LogThis(String.Concat(imageText))
             myFont.Dispose()
             myFormat.Dispose()
-            myPen.Dispose()
         Catch exPaintPage As Exception
             imageText = "Failed to print image: " & m_strImageLocation & "\" & _
             Format(_Pages.Item(PageIndex).FormID, "00") & Format(PageIndex, "00") & "_" & Format(PRINT_PAGEINDEX, "0000") & " " & exPaintPage.Message & " " & Now.ToString

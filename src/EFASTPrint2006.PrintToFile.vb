@@ -87,16 +87,15 @@ Partial Public NotInheritable Class EFASTPrint2006
 
     Private Function LocalPrintToFile(ByRef MyGraphics As Graphics, ByVal theJobNumber As Integer, ByRef _Barcode As TalBar.clsTalBarClass) As Boolean
         Dim theDocName As String
-        Dim theAgencyNum As Integer
         Dim theFormID As Integer
-        Dim theFormYear As Integer
+        Dim thePageNumber As Integer
+        Dim theTemplateIndex As Integer
         Dim theScanMessage As String
 
         Dim rtnCode As Integer
 
         Dim newBitmap As Drawing.Bitmap
         Dim myImgGraphicPrint As Graphics
-        Dim myImgFormPrint As Drawing.Bitmap
         Dim myReturnBitMap As Drawing.Bitmap
         Dim myFreeImage As Boolean = False
 
@@ -104,7 +103,7 @@ Partial Public NotInheritable Class EFASTPrint2006
         Dim PrintOffSetLeft As Int16 = -1 * PRINTER_LeftMargin * 3
         Dim PrintOffSetTop As Integer = (-1 * PRINTER_TopMargin * 3)
 
-        myReturnBitMap = GetPreLoadedFormImage(theAgencyNum, theFormID, theFormYear)
+        myReturnBitMap = GetPreLoadedFormImage(theFormID, thePageNumber, theTemplateIndex)
 
         ' This flag is read right after GetPreLoadedFormImage, and the job stops before anything
         ' is drawn.
@@ -131,7 +130,6 @@ Partial Public NotInheritable Class EFASTPrint2006
         ' At 300 dpi, GraphicsUnit.Document (1/300 inch) maps one unit to one pixel.
         newBitmap.SetResolution(300, 300)
 
-        myImgFormPrint = newBitmap
         myImgGraphicPrintFast = System.Drawing.Graphics.FromImage(newBitmap)
 
         myImgGraphicPrintFast.PageUnit = GraphicsUnit.Document
@@ -145,7 +143,7 @@ Partial Public NotInheritable Class EFASTPrint2006
 
 
         ' A draft message replaces the barcodes. Barcodes are drawn only when there is no draft
-        ' text and the agency number is below 32.
+        ' text and the form ID is below 32.
         If m_strDraftMessage <> "" Then
 
             Dim x As New StringFormat
@@ -177,7 +175,7 @@ Partial Public NotInheritable Class EFASTPrint2006
             x.Dispose()
             System.Windows.Forms.Application.DoEvents()
 
-        ElseIf theAgencyNum < 32 Then
+        ElseIf theFormID < 32 Then
 
             'Don't print the barcodes for 32 templates we distribute
             _Barcode.OutputOption = TalBar.clsTalBarClass.cfObject.Bmp_Image
@@ -205,13 +203,13 @@ Partial Public NotInheritable Class EFASTPrint2006
                 theScanMessage = GetTalBarErrString(rtnCode)
                 RaiseProcessStatusEvent(theJobNumber.ToString, ThePrintJobName, theScanMessage, Now.ToString, ePrintJobOutcome.UnableToRender2DBarcodeSave)
 
-                LogThis("Unable to print bar code to file:" & Format(theAgencyNum, "00") & Format(theFormID, "00") & "_" & Format(PRINT_PAGEINDEX, "0000") & "  Error: Unable to print 2 D barcode top file: " & theScanMessage)
+                LogThis("Unable to print bar code to file:" & Format(theFormID, "00") & Format(thePageNumber, "00") & "_" & Format(PRINT_PAGEINDEX, "0000") & "  Error: Unable to print 2 D barcode top file: " & theScanMessage)
 
                 If DoTrace(TraceLevel.Error) Then
                     Dim st As New StackTrace(True)
                     Dim sf As StackFrame = st.GetFrame(0)
 
-                    TracePrintCom("UnableToRender2DBarcodeSave: \" & Format(theAgencyNum, "00") & Format(theFormID, "00") & "_" & Format(PRINT_PAGEINDEX, "0000") & "  Error: Unable to print to file 2 D barcode: " & theScanMessage, TraceLevel.Error, sf.GetMethod.Name)
+                    TracePrintCom("UnableToRender2DBarcodeSave: \" & Format(theFormID, "00") & Format(thePageNumber, "00") & "_" & Format(PRINT_PAGEINDEX, "0000") & "  Error: Unable to print to file 2 D barcode: " & theScanMessage, TraceLevel.Error, sf.GetMethod.Name)
                 End If
 
             End If
@@ -223,9 +221,9 @@ Partial Public NotInheritable Class EFASTPrint2006
                 TracePrintCom("Print to file 2 D Barcode", TraceLevel.Info, sf.GetMethod.Name)
             End If
 
-            ' Example: agency 5, form 7 and vendor ID "X" give "05" & "06" & "X" & "07" & "0" =
+            ' Example: form 5, page 7 and vendor ID "X" give "05" & "06" & "X" & "07" & "0" =
             ' "0506X070" before the checksum step.
-            theDocName = Format(theAgencyNum, "00") & Mid(CStr(VALID_YEAR), 3, 2) & _VendorID & Format(theFormID, "00") & "0"
+            theDocName = Format(theFormID, "00") & Mid(VALID_YEAR, 3, 2) & _VendorID & Format(thePageNumber, "00") & "0"
 
             'Add the checksum to it. ..
             theDocName = GenerateChecksum(theDocName)
@@ -244,7 +242,7 @@ Partial Public NotInheritable Class EFASTPrint2006
                 If DoTrace(TraceLevel.Error) Then
                     Dim st As New StackTrace(True)
                     Dim sf As StackFrame = st.GetFrame(0)
-                    TracePrintCom("Unable to print to file 1D bar code: " & Format(theAgencyNum, "00") & Format(theFormID, "00") & "_" & Format(PRINT_PAGEINDEX, "0000") & "  Error: Unable to print to file 1D barcode: " & theScanMessage, TraceLevel.Error, sf.GetMethod.Name)
+                    TracePrintCom("Unable to print to file 1D bar code: " & Format(theFormID, "00") & Format(thePageNumber, "00") & "_" & Format(PRINT_PAGEINDEX, "0000") & "  Error: Unable to print to file 1D barcode: " & theScanMessage, TraceLevel.Error, sf.GetMethod.Name)
                 End If
             End If
 
@@ -261,9 +259,6 @@ Partial Public NotInheritable Class EFASTPrint2006
         End If
         If newBitmap IsNot Nothing Then
             newBitmap.Dispose()
-        End If
-        If myImgFormPrint IsNot Nothing Then
-            myImgFormPrint.Dispose()
         End If
         If myFreeImage Then
             If myReturnBitMap IsNot Nothing Then

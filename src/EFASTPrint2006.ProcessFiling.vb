@@ -470,8 +470,8 @@ Partial Public NotInheritable Class EFASTPrint2006
                 ' A first byte of 255 with the others 0 gives gray 76.245, which scales to 0.299
                 ' and so index 0. Gray 200 scales to 0.78 and so index 1. An exact half rounds to
                 ' 0 under Math.Round's default to-even rule.
-                Dim iDummy8 As Double = Math.Round((fGray * 1) / 255.0)
-                aryProcessed(v) = CByte(iDummy8)
+                Dim grayIndex As Double = Math.Round((fGray * 1) / 255.0)
+                aryProcessed(v) = CByte(grayIndex)
             Next x
 
             ' Move pointer past the row's padding to the start of the next source row

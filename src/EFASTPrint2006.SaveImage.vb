@@ -29,8 +29,7 @@ Partial Public NotInheritable Class EFASTPrint2006
     ''' </summary>
     Private Function SaveImageEx(ByRef MyGraphics As Graphics, ByVal theJobNumber As Integer, ByRef _Barcode As TalBar.clsTalBarClass) As Boolean
 
-        Dim MyFormID, MyJobNumber, MyPageNumber As Integer
-        Dim MyOldSmGraphics As Drawing.Bitmap
+        Dim MyFormID, MyTemplateIndex, MyPageNumber As Integer
         Dim MyNewSmgraphics As Drawing.Graphics
 
         Dim MyOldSmImage As Drawing.Bitmap
@@ -39,7 +38,7 @@ Partial Public NotInheritable Class EFASTPrint2006
         Dim TWContent As String
         Dim TWImage As System.Drawing.Image
         Dim TalbarImage As System.Drawing.Image
-        Dim FirstOne As Boolean = False
+        Dim CreatedBackground As Boolean = False
 
         Dim TheBackGroundDrawingImage As Drawing.Bitmap
 
@@ -49,7 +48,7 @@ Partial Public NotInheritable Class EFASTPrint2006
         Dim theLeftMargin As Short = (0 - PRINTER_LeftMargin * 3) + 0
         Dim theTopMargin As Short = (0 - PRINTER_TopMargin * 3) + 0
 
-        TheBackGroundDrawingImage = GetPreLoadedFormImage(MyFormID, MyPageNumber, MyJobNumber)
+        TheBackGroundDrawingImage = GetPreLoadedFormImage(MyFormID, MyPageNumber, MyTemplateIndex)
 
         ' This returns before anything is drawn, so no image file is written for an invalid form
         ' ID.
@@ -79,17 +78,16 @@ Partial Public NotInheritable Class EFASTPrint2006
                 .FillRectangle(Brushes.White, rectDestRect)
                 .Dispose()
             End With
-            ' FirstOne marks that the background was created here, so it is disposed at the end. A
-            ' preloaded image is left to its owner.
-            FirstOne = True
+            ' CreatedBackground marks that the background was created here, so it is disposed at the
+            ' end. A preloaded image is left to its owner.
+            CreatedBackground = True
         End If
 
         ' The working bitmap takes the background's size. At 300 dpi, 2550 x 3300 pixels is 8.5 x
         ' 11 inches.
         MyOldSmImage = New Drawing.Bitmap(TheBackGroundDrawingImage.Width, TheBackGroundDrawingImage.Height)
         MyOldSmImage.SetResolution(300, 300)
-        MyOldSmGraphics = MyOldSmImage
-        MyNewSmgraphics = Graphics.FromImage(MyOldSmGraphics)
+        MyNewSmgraphics = Graphics.FromImage(MyOldSmImage)
         ' At 300 dpi a document unit (1/300 inch) is one pixel, so all drawing coordinates below
         ' are pixels.
         MyNewSmgraphics.PageUnit = GraphicsUnit.Document
@@ -275,7 +273,7 @@ Partial Public NotInheritable Class EFASTPrint2006
 
             ' The save runs even when folder creation failed, and any exception it throws is
             ' caught below.
-            If SaveImageToCompressedTIFFile(MyOldSmGraphics, Me.m_strImageLocation) Then
+            If SaveImageToCompressedTIFFile(MyOldSmImage, Me.m_strImageLocation) Then
                 SaveImageEx = True
                 LogThis("Saved Image: " & Me.m_strImageLocation & "\" & Format(MyFormID, "00") & Format(MyPageNumber, "00") & "_" & Format(PRINT_PAGEINDEX, "0000") & " " & Now.ToString)
                 If TraceWrapper.DoTrace(TraceLevel.Info) Then
@@ -308,10 +306,9 @@ Partial Public NotInheritable Class EFASTPrint2006
 
         ' Only objects created in this method are disposed. The preloaded background is left
         ' alone.
-        If FirstOne Then
+        If CreatedBackground Then
             TheBackGroundDrawingImage.Dispose()
         End If
-        MyOldSmGraphics.Dispose()
         MyOldSmImage.Dispose()
         MyNewSmgraphics.Dispose()
 

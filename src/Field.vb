@@ -82,8 +82,8 @@ Public Class Field
         Dim ejPrintOutcome As EFASTPrint2006.ePrintJobOutcome
         ' Value returns the stored text, which the setter has already cleaned unless the form is a
         ' system form or the field holds fixed data.
-        Dim intDe As String = Value
-        intDe = UCase(intDe)
+        Dim strData As String = Value
+        strData = UCase(strData)
 
         ' System forms are accepted as they are, before any upper-casing or cleaning is stored.
         If IsSystemForm() Then
@@ -97,39 +97,39 @@ Public Class Field
         End If
 
         'REPLACE INVALID CHARS IN FIELD WITH SPACES
-        intDe = Trim(intDe)
+        strData = Trim(strData)
         ' The loop bound is fixed when the loop starts, and every replacement swaps one character
         ' for one space, so the length never changes and Mid stays in range. The first
         ' out-of-range character triggers a sweep of all codes 0 to 31 and 127 to 255, so later
         ' iterations find none.
-        For I = 1 To Len(intDe)
-            lngAsc = Asc(Mid(intDe, I, 1))
+        For I = 1 To Len(strData)
+            lngAsc = Asc(Mid(strData, I, 1))
             If lngAsc < 32 Or lngAsc > 126 Then
                 For z = 0 To 31
-                    intDe = Replace(intDe, Chr(z), " ")
+                    strData = Replace(strData, Chr(z), " ")
                 Next
                 For z = 127 To 255
-                    intDe = Replace(intDe, Chr(z), " ")
+                    strData = Replace(strData, Chr(z), " ")
                 Next
             ElseIf (lngAsc = 42) Or (lngAsc = 35) Or (lngAsc = 91) Or (lngAsc = 93) Then
                 'REPLACE THE INVALID CHARACTERS ALSO (ASTERISK, POUND SIGN, LEFT & RIGHT BRACKETS)
-                intDe = Replace(intDe, "*", " ")
-                intDe = Replace(intDe, "#", " ")
-                intDe = Replace(intDe, "[", " ")
-                intDe = Replace(intDe, "]", " ")
+                strData = Replace(strData, "*", " ")
+                strData = Replace(strData, "#", " ")
+                strData = Replace(strData, "[", " ")
+                strData = Replace(strData, "]", " ")
             End If
         Next
 
         ' "N/A" is checked after cleaning and skips both the length check and the type checks.
-        If UCase(intDe) = "N/A" Then
-            intDe = UCase(intDe)
+        If UCase(strData) = "N/A" Then
+            strData = UCase(strData)
             GoTo AllDone
         End If
         ' A zero or negative field length means no limit. A field whose name contains "EIN"
         ' (case-sensitive) is exempt when its value is exactly "APPLIED FOR", even if that is
         ' longer than the field.
-        If _intFieldLength > 0 AndAlso (Len(intDe) > _intFieldLength) AndAlso _
-            ((InStr(_strFieldName, "EIN") > 0 And intDe <> "APPLIED FOR") Or _
+        If _intFieldLength > 0 AndAlso (Len(strData) > _intFieldLength) AndAlso _
+            ((InStr(_strFieldName, "EIN") > 0 And strData <> "APPLIED FOR") Or _
              (InStr(_strFieldName, "EIN") = 0)) Then
             'PER SPEC, REJECT
             Select Case LCase(_strFieldType)
@@ -139,7 +139,7 @@ Public Class Field
                     ' _Parent must be a Page whose Parent is an EFASTPrint2006, or this cast
                     ' raises an error and control goes to ErrorHandler.
                     Dim aPrintJob As EFASTPrint2006 = CType(CType(_Parent, Page).Parent, EFASTPrint2006)
-                    strMessage = "Length of value, " & CStr(Len(intDe)) & _
+                    strMessage = "Length of value, " & CStr(Len(strData)) & _
                                     ", exceeds maximum allowed length of " & _
                                     _intFieldLength.ToString() & " for field " & _strFieldName & _
                                     ". Field truncated to maximum length."
@@ -151,14 +151,14 @@ Public Class Field
                     End If
                     ' 2007-06-27 Added
                     ' make sure ElmLen is not exceeded
-                    intDe = Left(intDe, CInt(_intFieldLength))
-                    _strValue = intDe
+                    strData = Left(strData, CInt(_intFieldLength))
+                    _strValue = strData
                     Return True
                 ' Any other type that is too long is rejected with message 10010, and the stored
                 ' value is not changed.
                 Case Else
                     Dim aPrintJob As EFASTPrint2006 = CType(CType(_Parent, Page).Parent, EFASTPrint2006)
-                    strMessage = "Length of value, " & CStr(Len(intDe)) & _
+                    strMessage = "Length of value, " & CStr(Len(strData)) & _
                                                     ", exceeds maximum allowed length of " & _
                                                     _intFieldLength.ToString() & " for field " & _strFieldName
                     aPrintJob.RaiseMessage(10010, strMessage)
@@ -177,17 +177,17 @@ Public Class Field
             Case "alphanumeric"
                 'PER SPEC, ALLOW YOUR ALPHA NUMERICS TO CONTAIN DOUBLE SPACES
                 'THIS IS OK TO DO WITH MOST VALIDATION, BUT SPECIAL CASE YOU CAN'T PROCESS DATES WHERE DATE SEPARATOR IS '  ' (DOUBLE SPACE)
-                intDe = RecursivelyStripDoubleSpaces(intDe)
+                strData = RecursivelyStripDoubleSpaces(strData)
             Case "numeric"
                 ' Only for the "signed" format, a trailing minus moves to the front: "125-"
                 ' becomes "-125", which IsNumeric accepts.
                 If LCase(_strFieldFormat) = "signed" Then
-                    If Right(intDe, 1) = "-" Then
-                        intDe = "-" & Left(intDe, Len(intDe) - 1)
+                    If Right(strData, 1) = "-" Then
+                        strData = "-" & Left(strData, Len(strData) - 1)
                     End If
                 End If
                 ' An empty numeric value passes every check in this branch.
-                If Not IsNumeric(intDe) And Not Len(intDe) = 0 Then
+                If Not IsNumeric(strData) And Not Len(strData) = 0 Then
                     Dim aPrintJob As EFASTPrint2006 = CType(CType(_Parent, Page).Parent, EFASTPrint2006)
                     strMessage = "Numeric value expected for field " & _strFieldName
                     aPrintJob.RaiseMessage(10001, strMessage)
@@ -198,7 +198,7 @@ Public Class Field
                 ' IsNumeric accepts values such as "1.5", "1,000" or "$5" under a US culture, so
                 ' these checks reject decimal points, commas and dollar signs that it would let
                 ' through.
-                If Len(intDe) <> 0 AndAlso IsNumeric(intDe) AndAlso InStr(intDe, ".") <> 0 Then
+                If Len(strData) <> 0 AndAlso IsNumeric(strData) AndAlso InStr(strData, ".") <> 0 Then
                     Dim aPrintJob As EFASTPrint2006 = CType(CType(_Parent, Page).Parent, EFASTPrint2006)
                     strMessage = "Numeric value expected for field AND decimal point is not allowed in field - " & _strFieldName
                     aPrintJob.RaiseMessage(10001, strMessage)
@@ -206,7 +206,7 @@ Public Class Field
                     Return False
                 End If
 
-                If Len(intDe) <> 0 AndAlso IsNumeric(intDe) AndAlso InStr(intDe, ",") <> 0 Then
+                If Len(strData) <> 0 AndAlso IsNumeric(strData) AndAlso InStr(strData, ",") <> 0 Then
                     Dim aPrintJob As EFASTPrint2006 = CType(CType(_Parent, Page).Parent, EFASTPrint2006)
                     strMessage = "Numeric value expected for field AND comma is not allowed in field - " & _strFieldName
                     aPrintJob.RaiseMessage(10001, strMessage)
@@ -214,8 +214,8 @@ Public Class Field
                     Return False
                 End If
 
-                If Len(intDe) <> 0 AndAlso IsNumeric(intDe) Then
-                    If InStr(intDe, "$") <> 0 Then
+                If Len(strData) <> 0 AndAlso IsNumeric(strData) Then
+                    If InStr(strData, "$") <> 0 Then
                         Dim aPrintJob As EFASTPrint2006 = CType(CType(_Parent, Page).Parent, EFASTPrint2006)
                         strMessage = "Numeric value expected for field AND dollar sign is not allowed in field - " & _strFieldName
                         aPrintJob.RaiseMessage(10001, strMessage)
@@ -230,7 +230,7 @@ Public Class Field
                     actions = DataValidation.GetValidationActions(CType(aPage.FormID, Pages.FormTypes), aPage.PageNumber)
                     If Not actions Is Nothing AndAlso actions.GetLength(0) > 0 Then
                         For Each action In actions
-                            action.ValidateDataField(intDe, adhocMsg, returnValid, ejPrintOutcome)
+                            action.ValidateDataField(strData, adhocMsg, returnValid, ejPrintOutcome)
                             ' Only an error-level action rejects the field; a warning-level action
                             ' lets it through.
                             If returnValid Then
@@ -260,11 +260,11 @@ Public Class Field
                 'no validation
             Case Else
                 'PER SPEC, ALLOW UNKNOWN ALPHA TYPES TO HAVE DOUBLE SPACES
-                intDe = RecursivelyStripDoubleSpaces(intDe)
+                strData = RecursivelyStripDoubleSpaces(strData)
         End Select
 
 AllDone:
-        _strValue = intDe
+        _strValue = strData
         Return True
 ' Any runtime error above lands here. The field is still reported as valid, and _strValue keeps
 ' its previous content. _Parent must be a Page whose Parent is the print job, or these casts fail
