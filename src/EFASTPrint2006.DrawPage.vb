@@ -70,7 +70,7 @@ Partial Public NotInheritable Class EFASTPrint2006
         newBmp.SetResolution(300, 300)
         myImgGraphicPrintFast = Graphics.FromImage(newBmp)
         myImgGraphicPrintFast.PageUnit = GraphicsUnit.Document
-        myImgGraphicPrintFast.DrawImage(tempBitMap, CInt(localLeftMargin), CInt(localTopMargin))
+        myImgGraphicPrintFast.DrawImage(tempBitMap, localLeftMargin, localTopMargin)
         ' Each DoEvents lets queued window messages run mid-page. Handlers must not change
         ' PRINT_PAGEINDEX or the page fields while a page is being built.
         Windows.Forms.Application.DoEvents()
@@ -475,9 +475,9 @@ Partial Public NotInheritable Class EFASTPrint2006
                 ' PrintPageWithCompression. It alone is passed 1 as the second argument, and every
                 ' other page gets 0. The tray comes from the page's PrinterTray name.
                 If _Pages.Item(PRINT_PAGEINDEX).FormID = 32 And _Pages.Item(PRINT_PAGEINDEX).PageNumber = 2 Then
-                    myRLECompress.RLECompressAndPrint(myimageHandle.ToInt64, 1, CInt(GetTrayType(_Pages.Item(PRINT_PAGEINDEX).PrinterTray)))
+                    myRLECompress.RLECompressAndPrint(myimageHandle.ToInt64, 1, GetTrayType(_Pages.Item(PRINT_PAGEINDEX).PrinterTray))
                 Else
-                    myRLECompress.RLECompressAndPrint(myimageHandle.ToInt64, 0, CInt(GetTrayType(_Pages.Item(PRINT_PAGEINDEX).PrinterTray)))
+                    myRLECompress.RLECompressAndPrint(myimageHandle.ToInt64, 0, GetTrayType(_Pages.Item(PRINT_PAGEINDEX).PrinterTray))
                 End If
                 DeleteObject(myimageHandle)
             End If

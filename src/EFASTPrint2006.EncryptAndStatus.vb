@@ -18,7 +18,7 @@ Partial Public NotInheritable Class EFASTPrint2006
     Dim strDOLExtension As String
     Try
       strDOLExtension = ".DOL"
-      If ReadfromFile(CInt(theJobNumber), m_ELFCreateLocation + m_FilingName + strDOLExtension, blnEncrypt, strFileContent) Then
+      If ReadfromFile(theJobNumber, m_ELFCreateLocation + m_FilingName + strDOLExtension, blnEncrypt, strFileContent) Then
         ' A file that already contains the encryption marker is not encrypted again. Completion is
         ' raised, no new .RDY marker is written, and the method returns True.
         If Not blnEncrypt Then

@@ -161,9 +161,7 @@ Err_Block:
                     Exit Function
                 End If
             Next
-            Dim doubDes As Double = Val(sString)
-            Dim StringDes As String = doubDes.ToString
-            GetVal = StringDes
+            GetVal = Val(sString).ToString
         End If
         If TraceWrapper.DoTrace(TraceLevel.Verbose) Then
             Dim st As New StackTrace(True)
@@ -363,7 +361,7 @@ Err_Block:
 
                             ' Field 2295 is split by GetSchedBPageEFIN2295Fields. Only arrFields
                             ' is printed, and the plan and sub names it returns are not used here.
-                            If myField.FieldELFNumber <> Double.Parse("2295") Then
+                            If myField.FieldELFNumber <> 2295 Then
                                 If Not myField.Value Is Nothing Then
                                     FieldText = EPFormat(myField.Value, myField.DisplayFormat, _
                                          myField.DisplayLength, myField.FieldLength, _
@@ -530,13 +528,13 @@ Err_Block:
             ' print index 12 give "0603_0012".
             imageText = "Printed Image: " & m_strImageLocation & "\" & _
                     Format(_Pages.Item(PageIndex).FormID, "00") & Format(PageIndex, "00") & "_" & Format(PRINT_PAGEINDEX, "0000") & " " & Now.ToString
-            LogThis(String.Concat(imageText))
+            LogThis(imageText)
             myFont.Dispose()
             myFormat.Dispose()
         Catch exPaintPage As Exception
             imageText = "Failed to print image: " & m_strImageLocation & "\" & _
             Format(_Pages.Item(PageIndex).FormID, "00") & Format(PageIndex, "00") & "_" & Format(PRINT_PAGEINDEX, "0000") & " " & exPaintPage.Message & " " & Now.ToString
-            LogThis(String.Concat(imageText))
+            LogThis(imageText)
             If TraceWrapper.DoTrace(TraceLevel.Warning) Then
                 Dim st As New StackTrace(True)
                 Dim sf As StackFrame = st.GetFrame(0)

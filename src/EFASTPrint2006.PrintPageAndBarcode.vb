@@ -162,10 +162,10 @@ Partial Public NotInheritable Class EFASTPrint2006
             ' ** For each field, determine if it is in the barcode
             If sField.InBarcode Then
                 '** Add the field value to the barcode
-                If IsNumeric(CStr(Right(sField.FieldName, 1))) Or IsNumeric(CStr(Right(sField.FieldName, 2))) Then
+                If IsNumeric(Right(sField.FieldName, 1)) Or IsNumeric(Right(sField.FieldName, 2)) Then
 
                     If sIND <> "" Then
-                        If IsNumeric(CStr(Right(sField.FieldName, 2))) Then
+                        If IsNumeric(Right(sField.FieldName, 2)) Then
                             ' A two-digit suffix joins the open group when the stem matches the
                             ' group's first name less one or two characters, so "LINE10" stays in
                             ' a group opened by "LINE1" ("LINE" equals "LINE").
@@ -201,14 +201,14 @@ Partial Public NotInheritable Class EFASTPrint2006
                             If sField.FieldFormat <> "" Then
                                 tmpStr = tmpStr & sField.FieldFormat & sTemplate
                             Else
-                                tmpStr = tmpStr & CStr(Right(CStr(sField.FieldName), 1))
+                                tmpStr = tmpStr & Right(sField.FieldName, 1)
                             End If
                         Else
                             If sField.Value <> "" Then
                                 'Checking for checkbox value by field name and checking for field without Check box format (X)
 
-                                If (sField.Value = "1" Or UCase(CStr(sField.Value)) = "X") And sField.DisplayFormat = "X" Then
-                                    tmpStr = tmpStr & Right(CStr(sField.FieldName), 1)
+                                If (sField.Value = "1" Or UCase(sField.Value) = "X") And sField.DisplayFormat = "X" Then
+                                    tmpStr = tmpStr & Right(sField.FieldName, 1)
                                 Else
 
                                     If sField.DisplayFormat <> "X" Then
@@ -280,17 +280,17 @@ Partial Public NotInheritable Class EFASTPrint2006
                         End If
                     End If
 
-                ElseIf Right(CStr(sField.FieldName), 3) = "IND" Then
+                ElseIf Right(sField.FieldName, 3) = "IND" Then
                     If sIND <> "" Then tmpStr = tmpStr & vbNewLine
                     sIND = ""
                     If sField.DisplayFormat = "X" Then
-                        If CStr(sField.Value) = "1" Or UCase(CStr(sField.Value)) = "X" Then
+                        If sField.Value = "1" Or UCase(sField.Value) = "X" Then
                             tmpStr = tmpStr & "1" & vbNewLine
                         Else
                             tmpStr = tmpStr & vbNewLine
                         End If
 
-                    ElseIf UCase(CStr(sField.DisplayFormat)) = "Y/N" Then
+                    ElseIf UCase(sField.DisplayFormat) = "Y/N" Then
                         Select Case sField.Value
                             Case "Y"
                                 tmpStr = tmpStr & "1" & vbNewLine
@@ -329,7 +329,7 @@ Partial Public NotInheritable Class EFASTPrint2006
                     End If
                     If Not sPage Is Nothing Then
                         'Handle ELF 2295 separately
-                        If sPage.Fields(myEFAST_DS).ItemByIndex(FldIdx).FieldELFNumber <> Double.Parse("2295") Then
+                        If sPage.Fields(myEFAST_DS).ItemByIndex(FldIdx).FieldELFNumber <> 2295 Then
                             If sField.DisplayFormat = "0##" Then
                                 GenerateBarcodeString = Trim(sField.Value)
                                 GenerateBarcodeString = GenerateBarcodeString.PadLeft(3, "0"c)
@@ -376,7 +376,7 @@ Partial Public NotInheritable Class EFASTPrint2006
         If DoTrace(TraceLevel.Info) Then
             Dim st As New StackTrace(True)
             Dim sf As StackFrame = st.GetFrame(0)
-            TracePrintCom("2d Barcode string = " & CType(tmpStr, String), TraceLevel.Info, sf.GetMethod().Name)
+            TracePrintCom("2d Barcode string = " & tmpStr, TraceLevel.Info, sf.GetMethod().Name)
         End If
 
         ' The NUL is appended after the trace, so the traced text does not include it.
@@ -391,9 +391,9 @@ Partial Public NotInheritable Class EFASTPrint2006
         ' The system info prefix is added only when the total stays under 1325 characters.
         ' Otherwise four empty lines are prefixed instead.
         If Len(BuildBarcodeString) + Len(m_strSysInfo) < 1325 Then
-            BuildBarcodeString = CType(m_strSysInfo & BuildBarcodeString, String)
+            BuildBarcodeString = m_strSysInfo & BuildBarcodeString
         Else
-            BuildBarcodeString = CType(vbNewLine & vbNewLine & vbNewLine & vbNewLine & BuildBarcodeString, String)
+            BuildBarcodeString = vbNewLine & vbNewLine & vbNewLine & vbNewLine & BuildBarcodeString
         End If
 
         ' The result is padded with spaces to at least 1000 characters, so a 900-character string
@@ -443,8 +443,8 @@ Partial Public NotInheritable Class EFASTPrint2006
 
         Dim strPreLoadedFormImage As String
 
-        iPageNum = CInt(_Pages.Item(PRINT_PAGEINDEX).PageNumber)
-        iIndex = CInt(_Pages.Item(PRINT_PAGEINDEX).TemplateIndex)
+        iPageNum = _Pages.Item(PRINT_PAGEINDEX).PageNumber
+        iIndex = _Pages.Item(PRINT_PAGEINDEX).TemplateIndex
         If iFormID < 32 Then
             ' Resource names follow the pattern F<form>P<page>, so form 5 page 2 loads "F5P2".
             strPreLoadedFormImage = "F" & iFormID.ToString & "P" & iPageNum.ToString

@@ -187,7 +187,7 @@ Partial Public NotInheritable Class EFASTPrint2006
             If MyGraphics IsNot Nothing Then
                 theHDC = MyGraphics.GetHdc
                 _Barcode.OutputHDC = theHDC.ToInt64
-                MyGraphics.ReleaseHdc((theHDC))
+                MyGraphics.ReleaseHdc(theHDC)
             End If
 
             ' The 2D message is cut to 1325 characters and ends with a NUL terminator.

@@ -45,8 +45,8 @@ Partial Public NotInheritable Class EFASTPrint2006
         ' Margins are negated and tripled, so the background and the page data shift up and left.
         ' For example, PRINTER_LeftMargin 25 gives -75. The product is narrowed back to Short, so
         ' a margin above 10922 throws an OverflowException.
-        Dim theLeftMargin As Short = (0 - PRINTER_LeftMargin * 3) + 0
-        Dim theTopMargin As Short = (0 - PRINTER_TopMargin * 3) + 0
+        Dim theLeftMargin As Short = 0 - PRINTER_LeftMargin * 3
+        Dim theTopMargin As Short = 0 - PRINTER_TopMargin * 3
 
         TheBackGroundDrawingImage = GetPreLoadedFormImage(MyFormID, MyPageNumber, MyTemplateIndex)
 
@@ -91,7 +91,7 @@ Partial Public NotInheritable Class EFASTPrint2006
         ' At 300 dpi a document unit (1/300 inch) is one pixel, so all drawing coordinates below
         ' are pixels.
         MyNewSmgraphics.PageUnit = GraphicsUnit.Document
-        MyNewSmgraphics.DrawImage(TheBackGroundDrawingImage, CInt(theLeftMargin), CInt(theTopMargin))
+        MyNewSmgraphics.DrawImage(TheBackGroundDrawingImage, theLeftMargin, theTopMargin)
         'Draw corresponding page data here
 
         PaintPage(theJobNumber, PRINT_PAGEINDEX, MyNewSmgraphics, theLeftMargin, theTopMargin, False)

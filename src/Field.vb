@@ -138,7 +138,7 @@ Public Class Field
                 Case "alphanumeric"
                     ' _Parent must be a Page whose Parent is an EFASTPrint2006, or this cast
                     ' raises an error and control goes to ErrorHandler.
-                    Dim aPrintJob As EFASTPrint2006 = CType(CType(_Parent, Page).Parent, EFASTPrint2006)
+                    Dim aPrintJob As EFASTPrint2006 = CType(_Parent, Page).Parent
                     strMessage = "Length of value, " & CStr(Len(strData)) & _
                                     ", exceeds maximum allowed length of " & _
                                     _intFieldLength.ToString() & " for field " & _strFieldName & _
@@ -157,7 +157,7 @@ Public Class Field
                 ' Any other type that is too long is rejected with message 10010, and the stored
                 ' value is not changed.
                 Case Else
-                    Dim aPrintJob As EFASTPrint2006 = CType(CType(_Parent, Page).Parent, EFASTPrint2006)
+                    Dim aPrintJob As EFASTPrint2006 = CType(_Parent, Page).Parent
                     strMessage = "Length of value, " & CStr(Len(strData)) & _
                                                     ", exceeds maximum allowed length of " & _
                                                     _intFieldLength.ToString() & " for field " & _strFieldName
@@ -188,7 +188,7 @@ Public Class Field
                 End If
                 ' An empty numeric value passes every check in this branch.
                 If Not IsNumeric(strData) And Not Len(strData) = 0 Then
-                    Dim aPrintJob As EFASTPrint2006 = CType(CType(_Parent, Page).Parent, EFASTPrint2006)
+                    Dim aPrintJob As EFASTPrint2006 = CType(_Parent, Page).Parent
                     strMessage = "Numeric value expected for field " & _strFieldName
                     aPrintJob.RaiseMessage(10001, strMessage)
                     aPrintJob.RaiseProcessStatusEvent(CStr(aPrintJob.ThePrintJobNumber), aPrintJob.ThePrintJobName, strMessage, Now.ToString(), EFASTPrint2006.ePrintJobOutcome.NumericValueExpectedForField)
@@ -199,7 +199,7 @@ Public Class Field
                 ' these checks reject decimal points, commas and dollar signs that it would let
                 ' through.
                 If Len(strData) <> 0 AndAlso IsNumeric(strData) AndAlso InStr(strData, ".") <> 0 Then
-                    Dim aPrintJob As EFASTPrint2006 = CType(CType(_Parent, Page).Parent, EFASTPrint2006)
+                    Dim aPrintJob As EFASTPrint2006 = CType(_Parent, Page).Parent
                     strMessage = "Numeric value expected for field AND decimal point is not allowed in field - " & _strFieldName
                     aPrintJob.RaiseMessage(10001, strMessage)
                     aPrintJob.RaiseProcessStatusEvent(CStr(aPrintJob.ThePrintJobNumber), aPrintJob.ThePrintJobName, strMessage, Now.ToString(), EFASTPrint2006.ePrintJobOutcome.NumericValueExpectedForField)
@@ -207,7 +207,7 @@ Public Class Field
                 End If
 
                 If Len(strData) <> 0 AndAlso IsNumeric(strData) AndAlso InStr(strData, ",") <> 0 Then
-                    Dim aPrintJob As EFASTPrint2006 = CType(CType(_Parent, Page).Parent, EFASTPrint2006)
+                    Dim aPrintJob As EFASTPrint2006 = CType(_Parent, Page).Parent
                     strMessage = "Numeric value expected for field AND comma is not allowed in field - " & _strFieldName
                     aPrintJob.RaiseMessage(10001, strMessage)
                     aPrintJob.RaiseProcessStatusEvent(CStr(aPrintJob.ThePrintJobNumber), aPrintJob.ThePrintJobName, strMessage, Now.ToString(), EFASTPrint2006.ePrintJobOutcome.NumericValueExpectedForField)
@@ -216,7 +216,7 @@ Public Class Field
 
                 If Len(strData) <> 0 AndAlso IsNumeric(strData) Then
                     If InStr(strData, "$") <> 0 Then
-                        Dim aPrintJob As EFASTPrint2006 = CType(CType(_Parent, Page).Parent, EFASTPrint2006)
+                        Dim aPrintJob As EFASTPrint2006 = CType(_Parent, Page).Parent
                         strMessage = "Numeric value expected for field AND dollar sign is not allowed in field - " & _strFieldName
                         aPrintJob.RaiseMessage(10001, strMessage)
                         aPrintJob.RaiseProcessStatusEvent(CStr(aPrintJob.ThePrintJobNumber), aPrintJob.ThePrintJobName, strMessage, Now.ToString(), EFASTPrint2006.ePrintJobOutcome.NumericValueExpectedForField)
@@ -237,7 +237,7 @@ Public Class Field
                                 'apply validation rule level
                                 Select Case action.TheActionLevel
                                     Case ValidationAction.ActionLevel.AnError
-                                        Dim aPrintJob As EFASTPrint2006 = CType(CType(_Parent, Page).Parent, EFASTPrint2006)
+                                        Dim aPrintJob As EFASTPrint2006 = CType(_Parent, Page).Parent
                                         aPrintJob.RaiseProcessStatusEvent(CStr(aPrintJob.ThePrintJobNumber), aPrintJob.ThePrintJobName, adhocMsg, Now.ToString(), ejPrintOutcome)
                                         If TraceWrapper.DoTrace(Diagnostics.TraceLevel.Error) Then
                                             Dim stackTrace As New Diagnostics.StackTrace(True)
@@ -276,7 +276,7 @@ ErrorHandler:
             TraceWrapper.TracePrintCom("Unknow field validation error.", Diagnostics.TraceLevel.Error, stackFrame.GetMethod.Name)
         End If
         CType(_Parent, Page).Parent.RaiseMessage(Err.Number, Err.Description)
-        Dim errorPrintJob As EFASTPrint2006 = CType(CType(_Parent, Page).Parent, EFASTPrint2006)
+        Dim errorPrintJob As EFASTPrint2006 = CType(_Parent, Page).Parent
         errorPrintJob.RaiseProcessStatusEvent(CStr(errorPrintJob.ThePrintJobNumber), errorPrintJob.ThePrintJobName, Err.Description, Now.ToString(), EFASTPrint2006.ePrintJobOutcome.UnknownFieldValidationError)
         Return True
     End Function
