@@ -400,7 +400,7 @@ Partial Public NotInheritable Class EFASTPrint2006
         Dim h As Integer = image.Height
 
         ' Create a two-color (black and white) palette
-        Dim hPalette8 As New Bitmap(w, h, PixelFormat.Format8bppIndexed)
+        Dim bm8 As New Bitmap(w, h, PixelFormat.Format8bppIndexed)
         ' There are two entries: z = 0 gives 0,0,0 (black) and z = 1 gives 255,255,255 (white).
         ' The pixel values written below are only ever 0 or 1.
         Dim plt As ColorPalette = GetColorPalette(2)
@@ -410,18 +410,18 @@ Partial Public NotInheritable Class EFASTPrint2006
         Next
         ' Assigning the palette back is what applies the entries; changes made to a palette read
         ' from Palette do not reach the image by themselves.
-        hPalette8.Palette = plt
+        bm8.Palette = plt
 
         ' Draw the source image into a 32-bit bitmap
-        Dim hBmp8 As New Bitmap(w, h, PixelFormat.Format32bppArgb)
-        Dim g As Graphics = Graphics.FromImage(hBmp8)
+        Dim bm32 As New Bitmap(w, h, PixelFormat.Format32bppArgb)
+        Dim g As Graphics = Graphics.FromImage(bm32)
         g.PageUnit = GraphicsUnit.Pixel
         g.DrawImage(image, 0, 0, w, h)
         g.Dispose()
 
         ' Write from RGB to paletted 
         Dim sourceRectangle As New Drawing.Rectangle(0, 0, w, h)
-        Dim bm8Data As Imaging.BitmapData = hPalette8.LockBits(sourceRectangle, Imaging.ImageLockMode.WriteOnly, _
+        Dim bm8Data As Imaging.BitmapData = bm8.LockBits(sourceRectangle, Imaging.ImageLockMode.WriteOnly, _
                                                                     Imaging.PixelFormat.Format8bppIndexed)
 
         ' Start point of dest byte array
@@ -445,11 +445,11 @@ Partial Public NotInheritable Class EFASTPrint2006
         Dim v As Integer
 
         ' Copy 24 bit bitmap to Imaging.BitmapData
-        Dim hBmp8_24 As Bitmap
-        hBmp8_24 = CType(hBmp8.Clone, Bitmap)
+        Dim bm32Copy As Bitmap
+        bm32Copy = CType(bm32.Clone, Bitmap)
         ' CopyBitmap locks the clone as 24bpp, so m_PixBytes holds three bytes per pixel with each
         ' row padded to its stride, whatever the clone's own format.
-        CopyBitmap(hBmp8_24)
+        CopyBitmap(bm32Copy)
         ' Calc point at which get start of RGB pixels. 3 bytes per pixel
         Dim nSrcPix As Long = 0
 
@@ -483,23 +483,23 @@ Partial Public NotInheritable Class EFASTPrint2006
         Win32API.CopyArrayTo(p8StartP, aryProcessed, h * nStride8)
 
         ' Unlock bits
-        hPalette8.UnlockBits(bm8Data)
+        bm8.UnlockBits(bm8Data)
 
         ' Set DPI of output to 300
-        hPalette8.SetResolution(300, 300)
+        bm8.SetResolution(300, 300)
 
         ' Return the result
-        CompressImageTo8Bit = hPalette8
+        CompressImageTo8Bit = bm8
 
         ' The returned bitmap belongs to the caller. Only the two intermediate 32bpp bitmaps are
         ' disposed here.
-        If Not (hBmp8 Is Nothing) Then
-            hBmp8.Dispose()
-            hBmp8 = Nothing
+        If Not (bm32 Is Nothing) Then
+            bm32.Dispose()
+            bm32 = Nothing
         End If
-        If Not (hBmp8_24 Is Nothing) Then
-            hBmp8_24.Dispose()
-            hBmp8_24 = Nothing
+        If Not (bm32Copy Is Nothing) Then
+            bm32Copy.Dispose()
+            bm32Copy = Nothing
         End If
     End Function
 
