@@ -224,7 +224,7 @@ Partial Public NotInheritable Class EFASTPrint2006
             ' Each FormID 2 or 4 page counts toward its page total. The filing count is set rather
             ' than added, so one job yields at most one filing. The loop ends at page 3 of form 2
             ' or page 4 of form 4.
-            If Me.Pages.Item(j).FormID = 2 Then 'conforms to vb requirements
+            If Me.Pages.Item(j).FormID = FormTypes.Form5500 Then 'conforms to vb requirements
                 mint5500_Page_Count = mint5500_Page_Count + 1
                 mstrELFFilingType = "55"    'This differentiates 5500 and 5500EZ filings
                 mint5500FilingCount = 1
@@ -240,7 +240,7 @@ Partial Public NotInheritable Class EFASTPrint2006
                     blnLastRecord = True
                 End If
 
-            ElseIf Me.Pages.Item(j).FormID = 4 Then 'conforms to vb requirements
+            ElseIf Me.Pages.Item(j).FormID = FormTypes.Form5500EZ Then 'conforms to vb requirements
                 mint5500EZ_Page_Count = mint5500EZ_Page_Count + 1
                 mstrELFFilingType = "EZ"    'This differentiates 5500 and 5500EZ filings
                 mint5500EZFilingCount = 1
@@ -280,7 +280,7 @@ Partial Public NotInheritable Class EFASTPrint2006
 
         '2. Create SCH section
         For j = 0 To Me.Pages.Count - 1
-            If (Me.Pages.Item(j).FormID <> 2) And (Me.Pages.Item(j).FormID <> 4) Then
+            If (Me.Pages.Item(j).FormID <> FormTypes.Form5500) And (Me.Pages.Item(j).FormID <> FormTypes.Form5500EZ) Then
                 ' Occurrence numbers come from oSchedules and are stored on the page before
                 ' export, so the exported record carries them. They are assigned before the blank
                 ' check, so a blank page still uses up its occurrence.

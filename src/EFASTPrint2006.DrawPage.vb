@@ -39,7 +39,7 @@ Partial Public NotInheritable Class EFASTPrint2006
         ' blnNoFormAvailable marks it as created here, so only this bitmap is disposed on the
         ' failure paths.
         If tempBitMap Is Nothing Then
-            If (_Pages.Item(pageNumber - 1).FormID = 32 And _Pages.Item(pageNumber - 1).PageNumber = 2) Then
+            If (_Pages.Item(pageNumber - 1).FormID = FormTypes.SystemForms And _Pages.Item(pageNumber - 1).PageNumber = 2) Then
                 myIsLandscapeOrientation = True
                 ' Width and height swap for the landscape page. The rectangle must match the
                 ' bitmap, or the white fill leaves part of it transparent.
@@ -474,7 +474,7 @@ Partial Public NotInheritable Class EFASTPrint2006
                 ' Form 32 page 2 is the page that gets a landscape blank in
                 ' PrintPageWithCompression. It alone is passed 1 as the second argument, and every
                 ' other page gets 0. The tray comes from the page's PrinterTray name.
-                If _Pages.Item(PRINT_PAGEINDEX).FormID = 32 And _Pages.Item(PRINT_PAGEINDEX).PageNumber = 2 Then
+                If _Pages.Item(PRINT_PAGEINDEX).FormID = FormTypes.SystemForms And _Pages.Item(PRINT_PAGEINDEX).PageNumber = 2 Then
                     myRLECompress.RLECompressAndPrint(myimageHandle.ToInt64, 1, GetTrayType(_Pages.Item(PRINT_PAGEINDEX).PrinterTray))
                 Else
                     myRLECompress.RLECompressAndPrint(myimageHandle.ToInt64, 0, GetTrayType(_Pages.Item(PRINT_PAGEINDEX).PrinterTray))

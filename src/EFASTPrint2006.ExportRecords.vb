@@ -17,7 +17,7 @@ Partial Public NotInheritable Class EFASTPrint2006
         strFILData = "****[FIL       "
         ' Both header variants have the same width, so "PG" and the page number sit at the
         ' same offset for every main form.
-        If MyPage.FormID = 2 Then
+        If MyPage.FormID = FormTypes.Form5500 Then
             strFILData &= "55    PG" & Format(MyPage.PageNumber, "000") & " ]"
         Else
             strFILData &= "55Z   PG" & Format(MyPage.PageNumber, "000") & " ]"
@@ -252,32 +252,32 @@ BailExportFILData:
         ' every later offset shifts.
         Select Case MyPage.FormID
 
-            Case 6
+            Case FormTypes.ScheduleA
                 strSCHData &= "A  "
-            Case 8
+            Case FormTypes.ScheduleB
                 strSCHData &= "B  "
-            Case 10
+            Case FormTypes.ScheduleC
                 strSCHData &= "C  "
-            Case 12
+            Case FormTypes.ScheduleD
                 strSCHData &= "D  "
-            Case 14
+            Case FormTypes.ScheduleE
                 strSCHData &= "E  "
-            Case 16
+            Case FormTypes.ScheduleF
                 strSCHData &= "F  "
-            Case 18
+            Case FormTypes.ScheduleH
                 strSCHData &= "H  "
-            Case 20
+            Case FormTypes.ScheduleI
                 strSCHData &= "I  "
-            Case 22
+            Case FormTypes.ScheduleR
                 strSCHData &= "R  "
-            Case 24
+            Case FormTypes.ScheduleG
                 strSCHData &= "G  "
-            Case 26
+            Case FormTypes.ScheduleP
                 strSCHData &= "P  "
-            Case 28
+            Case FormTypes.ScheduleT
                 strSCHData &= "T  "
 
-            Case 30
+            Case FormTypes.ScheduleSSA
                 strSCHData &= "SSA"
 
         End Select
@@ -301,7 +301,7 @@ BailExportFILData:
                     gstrSpecialFieldValue = ""
                 ElseIf intStatus = 1 Then
                     If strSpecialFieldValue <> "" Then
-                        If MyPage.FormID <> 22 Then
+                        If MyPage.FormID <> FormTypes.ScheduleR Then
                             strSCHData &= strSpecialFieldValue
                         Else
                             ' For schedule R (FormID 22), values tagged 0250 or 0260 keep the
@@ -447,7 +447,7 @@ BailExportFILData:
             If InStr(gstrSpecialFieldValue, "]") = Len(gstrSpecialFieldValue) Then
                 gstrSpecialFieldValue = ""
             Else
-                If MyPage.FormID <> 22 Then
+                If MyPage.FormID <> FormTypes.ScheduleR Then
                     strSCHData &= gstrSpecialFieldValue
                 Else
                     ' Same schedule R trimming as for status 1 values, applied to a special

@@ -334,7 +334,7 @@ Err_Block:
                     Else
                         myFormat.Alignment = StringAlignment.Near
                     End If
-                    If Me.Pages.Item(PageIndex).FormID = 6 Then
+                    If Me.Pages.Item(PageIndex).FormID = FormTypes.ScheduleA Then
                         ' Form 6 NAIC fields whose leading numeric part is zero print as "00000",
                         ' right aligned. Double.Parse can count on GetVal returning text here
                         ' because the value was checked to be non-empty.
@@ -447,7 +447,7 @@ Err_Block:
                     End If
                     ' Form 32 values hold CrLf-separated lines, which are drawn one below the
                     ' other.
-                    If Me.Pages.Item(PageIndex).FormID <> 32 Then
+                    If Me.Pages.Item(PageIndex).FormID <> FormTypes.SystemForms Then
                         e.DrawString(FieldText, myFont, Brushes.Black, myRectf, myFormat)
                     Else
                         DrawstringSystemSystemForm(e, FieldText, myFont, myRectf, myFormat)
@@ -476,7 +476,7 @@ Err_Block:
 
             ' This orientation rule must match SetPrintPageSettings. Only page 2 of form 32 is
             ' landscape, with a wider 3260 header band and the footer at 2250.
-            If _Pages.Item(PageIndex).FormID = 32 And _Pages.Item(PageIndex).PageNumber = 2 Then
+            If _Pages.Item(PageIndex).FormID = FormTypes.SystemForms And _Pages.Item(PageIndex).PageNumber = 2 Then
                 myIsLandscapeOrientation = True
                 pageHeaderWidth = 3260
             Else
@@ -635,7 +635,7 @@ Err_Block:
         End If
 
         'Change orientation to landscape if necessary.
-        If _Pages.Item(PRINT_PAGEINDEX).FormID = 32 Then
+        If _Pages.Item(PRINT_PAGEINDEX).FormID = FormTypes.SystemForms Then
             If _Pages.Item(PRINT_PAGEINDEX).PageNumber = 2 Then
                 myIsLandscapeOrientation = True
                 e.PageSettings.Landscape = True

@@ -61,7 +61,7 @@ Partial Public NotInheritable Class EFASTPrint2006
 
             ' With no preloaded background, a blank white page stands in. Only form 32 page 2 is
             ' landscape.
-            If (_Pages(PRINT_PAGEINDEX).FormID = 32) And (_Pages(PRINT_PAGEINDEX).PageNumber = 2) Then
+            If (_Pages(PRINT_PAGEINDEX).FormID = FormTypes.SystemForms) And (_Pages(PRINT_PAGEINDEX).PageNumber = 2) Then
                 myIsLandscapeOrientation = True
             Else
                 myIsLandscapeOrientation = False

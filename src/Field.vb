@@ -55,7 +55,7 @@ Public Class Field
         End If
         Try
             Dim aPage As Page = DirectCast(_Parent, Page)
-            Return aPage.FormID = 32
+            Return aPage.FormID = FormTypes.SystemForms
         Catch ex As Exception
             If TraceWrapper.DoTrace(Diagnostics.TraceLevel.Error) Then
                 Dim stackTrace As New Diagnostics.StackTrace(True)
