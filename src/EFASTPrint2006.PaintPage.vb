@@ -450,7 +450,7 @@ Err_Block:
                     If Me.Pages.Item(PageIndex).FormID <> FormTypes.SystemForms Then
                         e.DrawString(FieldText, myFont, Brushes.Black, myRectf, myFormat)
                     Else
-                        DrawstringSystemSystemForm(e, FieldText, myFont, myRectf, myFormat)
+                        DrawStringSystemForm(e, FieldText, myFont, myRectf, myFormat)
                     End If
                     myFont.Dispose()
                 End If ' Not myField.FixedData
@@ -549,7 +549,7 @@ Err_Block:
     ''' draw nothing but still take their row. A missing font, Graphics or text only traces and
     ''' returns.
     ''' </summary>
-    Private Sub DrawstringSystemSystemForm(ByVal e As System.Drawing.Graphics, ByVal sFieldText As String, ByVal myFont As System.Drawing.Font, ByVal myRectf As System.Drawing.RectangleF, ByVal myFormat As StringFormat)
+    Private Sub DrawStringSystemForm(ByVal e As System.Drawing.Graphics, ByVal sFieldText As String, ByVal myFont As System.Drawing.Font, ByVal myRectf As System.Drawing.RectangleF, ByVal myFormat As StringFormat)
         If myFont Is Nothing Then
             If TraceWrapper.DoTrace(TraceLevel.Warning) Then
                 Dim st As New StackTrace(True)

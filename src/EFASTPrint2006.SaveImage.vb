@@ -30,9 +30,9 @@ Partial Public NotInheritable Class EFASTPrint2006
     Private Function SaveImageEx(ByRef MyGraphics As Graphics, ByVal theJobNumber As Integer, ByRef _Barcode As TalBar.clsTalBarClass) As Boolean
 
         Dim MyFormID, MyTemplateIndex, MyPageNumber As Integer
-        Dim MyNewSmgraphics As Drawing.Graphics
+        Dim MyPageGraphics As Drawing.Graphics
 
-        Dim MyOldSmImage As Drawing.Bitmap
+        Dim MyPageImage As Drawing.Bitmap
         Dim ErrorString As String
         Dim RetCode As Integer
         Dim TWContent As String
@@ -85,16 +85,16 @@ Partial Public NotInheritable Class EFASTPrint2006
 
         ' The working bitmap takes the background's size. At 300 dpi, 2550 x 3300 pixels is 8.5 x
         ' 11 inches.
-        MyOldSmImage = New Drawing.Bitmap(TheBackGroundDrawingImage.Width, TheBackGroundDrawingImage.Height)
-        MyOldSmImage.SetResolution(300, 300)
-        MyNewSmgraphics = Graphics.FromImage(MyOldSmImage)
+        MyPageImage = New Drawing.Bitmap(TheBackGroundDrawingImage.Width, TheBackGroundDrawingImage.Height)
+        MyPageImage.SetResolution(300, 300)
+        MyPageGraphics = Graphics.FromImage(MyPageImage)
         ' At 300 dpi a document unit (1/300 inch) is one pixel, so all drawing coordinates below
         ' are pixels.
-        MyNewSmgraphics.PageUnit = GraphicsUnit.Document
-        MyNewSmgraphics.DrawImage(TheBackGroundDrawingImage, theLeftMargin, theTopMargin)
+        MyPageGraphics.PageUnit = GraphicsUnit.Document
+        MyPageGraphics.DrawImage(TheBackGroundDrawingImage, theLeftMargin, theTopMargin)
         'Draw corresponding page data here
 
-        PaintPage(theJobNumber, PRINT_PAGEINDEX, MyNewSmgraphics, theLeftMargin, theTopMargin, False)
+        PaintPage(theJobNumber, PRINT_PAGEINDEX, MyPageGraphics, theLeftMargin, theTopMargin, False)
 
         ' A non-empty draft message takes the place of both barcodes. A draft page never carries
         ' barcodes.
@@ -128,7 +128,7 @@ Partial Public NotInheritable Class EFASTPrint2006
             sf.FormatFlags = StringFormatFlags.NoClip
 
             ' Draw string to screen.
-            MyNewSmgraphics.DrawString(Me.m_strDraftMessage, OurFont, Brushes.Black, rectF1, sf)
+            MyPageGraphics.DrawString(Me.m_strDraftMessage, OurFont, Brushes.Black, rectF1, sf)
             OurFont.Dispose()
             sf.Dispose()
             ' Lets queued window messages be processed before the rest of the page work.
@@ -152,7 +152,7 @@ Partial Public NotInheritable Class EFASTPrint2006
                     Try
                         TalbarImage = System.Drawing.Image.FromFile(IO.Path.Combine(Application.StartupPath, "BC417.WMF"))
 
-                        MyNewSmgraphics.DrawImage(TalbarImage, 225, 2505)
+                        MyPageGraphics.DrawImage(TalbarImage, 225, 2505)
 
                     Catch ex As Exception
                         RaiseProcessStatusEvent(theJobNumber.ToString, Me.ThePrintJobName, "Unable to load 2D Barcode image: " & ex.Message, Now.ToString, ePrintJobOutcome.UnableToRender2DBarcodeSave)
@@ -191,7 +191,7 @@ Partial Public NotInheritable Class EFASTPrint2006
 
                     Try
                         TWImage = Image.FromFile(IO.Path.Combine(Application.StartupPath, "BC39.WMF"))
-                        MyNewSmgraphics.DrawImage(TWImage, 795, 2955)
+                        MyPageGraphics.DrawImage(TWImage, 795, 2955)
                         If TraceWrapper.DoTrace(TraceLevel.Verbose) Then
                             Dim CallStack As New StackTrace(True)
                             Dim ThisFrame As StackFrame = CallStack.GetFrame(0)
@@ -273,7 +273,7 @@ Partial Public NotInheritable Class EFASTPrint2006
 
             ' The save runs even when folder creation failed, and any exception it throws is
             ' caught below.
-            If SaveImageToCompressedTIFFile(MyOldSmImage, Me.m_strImageLocation) Then
+            If SaveImageToCompressedTIFFile(MyPageImage, Me.m_strImageLocation) Then
                 SaveImageEx = True
                 LogThis("Saved Image: " & Me.m_strImageLocation & "\" & Format(MyFormID, "00") & Format(MyPageNumber, "00") & "_" & Format(PRINT_PAGEINDEX, "0000") & " " & Now.ToString)
                 If TraceWrapper.DoTrace(TraceLevel.Info) Then
@@ -309,8 +309,8 @@ Partial Public NotInheritable Class EFASTPrint2006
         If CreatedBackground Then
             TheBackGroundDrawingImage.Dispose()
         End If
-        MyOldSmImage.Dispose()
-        MyNewSmgraphics.Dispose()
+        MyPageImage.Dispose()
+        MyPageGraphics.Dispose()
 
         Return SaveImageEx
 
