@@ -91,9 +91,9 @@ Partial Public NotInheritable Class EFASTPrint2006
         Dim i As Integer
         Dim j As Integer
         Dim FILData_5500 As String
-        Dim FILData_5500EZ As String
-        Dim FILData_55 As String
-        Dim FILData_EZ As String
+        Dim FILData_Page4 As String
+        Dim FILData_Page2 As String
+        Dim FILData_Page3 As String
         Dim SchData As String
         Dim blnLastRecord As Boolean
         Dim lngStartIndex As Integer
@@ -232,11 +232,11 @@ Partial Public NotInheritable Class EFASTPrint2006
                     FILData_5500 = ExportFILData(Me.Pages.Item(j))
                     FILData_5500 = IsFILBlank(FILData_5500, mstrELFFilingType)
                 ElseIf Me.Pages.Item(j).PageNumber = 2 Then
-                    FILData_55 = ExportFILData(Me.Pages.Item(j))
-                    FILData_55 = IsFILBlank(FILData_55, mstrELFFilingType)
+                    FILData_Page2 = ExportFILData(Me.Pages.Item(j))
+                    FILData_Page2 = IsFILBlank(FILData_Page2, mstrELFFilingType)
                 ElseIf Me.Pages.Item(j).PageNumber = 3 Then
-                    FILData_EZ = ExportFILData(Me.Pages.Item(j))
-                    FILData_EZ = IsFILBlank(FILData_EZ, mstrELFFilingType)
+                    FILData_Page3 = ExportFILData(Me.Pages.Item(j))
+                    FILData_Page3 = IsFILBlank(FILData_Page3, mstrELFFilingType)
                     blnLastRecord = True
                 End If
 
@@ -248,14 +248,14 @@ Partial Public NotInheritable Class EFASTPrint2006
                     FILData_5500 = ExportFILData(Me.Pages.Item(j))
                     FILData_5500 = IsFILBlank(FILData_5500, mstrELFFilingType)
                 ElseIf Me.Pages.Item(j).PageNumber = 2 Then
-                    FILData_55 = ExportFILData(Me.Pages.Item(j))
-                    FILData_55 = IsFILBlank(FILData_55, mstrELFFilingType)
+                    FILData_Page2 = ExportFILData(Me.Pages.Item(j))
+                    FILData_Page2 = IsFILBlank(FILData_Page2, mstrELFFilingType)
                 ElseIf Me.Pages.Item(j).PageNumber = 3 Then
-                    FILData_EZ = ExportFILData(Me.Pages.Item(j))
-                    FILData_EZ = IsFILBlank(FILData_EZ, mstrELFFilingType)
+                    FILData_Page3 = ExportFILData(Me.Pages.Item(j))
+                    FILData_Page3 = IsFILBlank(FILData_Page3, mstrELFFilingType)
                 ElseIf Me.Pages.Item(j).PageNumber = 4 Then
-                    FILData_5500EZ = ExportFILData(Me.Pages.Item(j))
-                    FILData_5500EZ = IsFILBlank(FILData_5500EZ, mstrELFFilingType)
+                    FILData_Page4 = ExportFILData(Me.Pages.Item(j))
+                    FILData_Page4 = IsFILBlank(FILData_Page4, mstrELFFilingType)
                     blnLastRecord = True
                 End If
             End If
@@ -267,7 +267,7 @@ Partial Public NotInheritable Class EFASTPrint2006
 
         blnLastRecord = False
         ' Pages are joined in page-number order (1, 2, 3, 4), whatever order they had in Pages.
-        FILData_5500 = FILData_5500 & FILData_55 & FILData_EZ & FILData_5500EZ
+        FILData_5500 = FILData_5500 & FILData_Page2 & FILData_Page3 & FILData_Page4
 
         ' If every page was blank, the filing counted above is taken back off.
         If Len(FILData_5500) = 0 Then     '0 indicates blank=no flds are keyed
