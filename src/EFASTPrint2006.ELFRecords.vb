@@ -1,7 +1,7 @@
 Option Strict Off
 Option Explicit On
 
-Imports RlecompressLib
+Imports RLECOMPRESSLib
 
 Partial Public NotInheritable Class EFASTPrint2006
 
