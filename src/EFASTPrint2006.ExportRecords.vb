@@ -286,10 +286,10 @@ BailExportFILData:
         strSCHData &= Format(lngPageOccur, "0000")
         strSCHData &= " PG" & Format(MyPage.PageNumber, "000") & " ]"
 
-        Dim ssaType As String
-        Dim ssaField2 As String ' for efin 2295
-        Dim ssaField3 As String ' for efin 2295
-        Dim ssaField4 As String ' for efin 2295
+        Dim sEFIN As String
+        Dim sEFINBarcode As String ' for efin 2295
+        Dim sEFINDOLFile As String ' for efin 2295
+        Dim sEFINForm As String ' for efin 2295
 
         For intY = 0 To MyPage.Fields(myEFAST_DS).Count - 1
             ' Fields not in the barcode are skipped entirely and do not update the previous
@@ -410,13 +410,12 @@ BailExportFILData:
                                         Else
                                             ' Format is INN where N form number, N barcode, N dol file
                                             ' We need to put 0 in each field if current scheduleB
-                                            ssaType = MyPage.Fields(myEFAST_DS).ItemByIndex(intY).Value
-                                            ' Arguments go in the order form, barcode, DOL file,
-                                            ' so ssaField3 gets the DOL file part that is
-                                            ' written; the other two parts are not written here.
-                                            GetSchedBPageEFIN2295Fields(ssaType, ssaField4, ssaField2, ssaField3)
+                                            sEFIN = MyPage.Fields(myEFAST_DS).ItemByIndex(intY).Value
+                                            ' Only the DOL file part is written; the form and
+                                            ' barcode parts are not written here.
+                                            GetSchedBPageEFIN2295Fields(sEFIN, sEFINForm, sEFINBarcode, sEFINDOLFile)
                                             '  defection 642
-                                            strSCHData = strSCHData & "[" & Format(MyPage.Fields(myEFAST_DS).ItemByIndex(intY).FieldELFNumber, "0000") & "]" & ssaField3 & ""
+                                            strSCHData = strSCHData & "[" & Format(MyPage.Fields(myEFAST_DS).ItemByIndex(intY).FieldELFNumber, "0000") & "]" & sEFINDOLFile & ""
 
                                         End If
                                 End Select

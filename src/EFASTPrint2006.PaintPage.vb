@@ -359,8 +359,8 @@ Err_Block:
 
                         If Not myField Is Nothing Then
 
-                            ' Field 2295 is split by GetSchedBPageEFIN2295Fields. Only arrFields
-                            ' is printed, and the plan and sub names it returns are not used here.
+                            ' Field 2295 is split by GetSchedBPageEFIN2295Fields. Only the form
+                            ' part is printed; the barcode and DOL file parts are not used here.
                             If myField.FieldELFNumber <> 2295 Then
                                 If Not myField.Value Is Nothing Then
                                     FieldText = EPFormat(myField.Value, myField.DisplayFormat, _
@@ -378,12 +378,12 @@ Err_Block:
 
                                 End If
                             Else
-                                Dim arrFields As String
-                                Dim sPlanName As String
-                                Dim sSubName As String
+                                Dim sEFINForm As String
+                                Dim sEFINBarcode As String
+                                Dim sEFINDOLFile As String
                                 Dim sStart As String = myField.Value
-                                GetSchedBPageEFIN2295Fields(sStart, arrFields, sPlanName, sSubName)
-                                FieldText = EPFormat(arrFields, myField.DisplayFormat, _
+                                GetSchedBPageEFIN2295Fields(sStart, sEFINForm, sEFINBarcode, sEFINDOLFile)
+                                FieldText = EPFormat(sEFINForm, myField.DisplayFormat, _
                                               myField.DisplayLength, myField.FieldLength, _
                                               myFormat, myField.FieldFormat)
 
