@@ -405,7 +405,7 @@ BailExportFILData:
                                     Case Else
                                         ' ELF number 2295 is written from the DOL file part of
                                         ' its value, not from the value itself.
-                                        If MyPage.Fields(myEFAST_DS).ItemByIndex(intY).FieldELFNumber <> "2295" Then
+                                        If MyPage.Fields(myEFAST_DS).ItemByIndex(intY).FieldELFNumber <> 2295 Then
                                             strSCHData = strSCHData & "[" & Format(MyPage.Fields(myEFAST_DS).ItemByIndex(intY).FieldELFNumber, "0000") & "]" & MyPage.Fields(myEFAST_DS).ItemByIndex(intY).Value & ""
                                         Else
                                             ' Format is INN where N form number, N barcode, N dol file
