@@ -158,7 +158,7 @@ Partial Public NotInheritable Class EFASTPrint2006
                     Dim frame As Diagnostics.StackFrame = st.GetFrame(0)
                     TraceWrapper.TracePrintCom("Printed 2 D Barcode", TraceLevel.Verbose, frame.GetMethod.Name)
                 End If
-                ' Worked example: form 5, page index 3 gives "05" & "06" & vendor ID & "03" & "0".
+                ' Worked example: form 5, page 3 gives "05" & "06" & vendor ID & "03" & "0".
                 ' Mid on VALID_YEAR 2006 takes its last two digits. A Nothing vendor ID drops out
                 ' of the string.
                 visualCodeString = Format(formID, "00") & Mid(VALID_YEAR, 3, 2) & _VendorID & Format(pageNumber, "00") & "0"
